@@ -1,0 +1,20 @@
+#!/usr/bin/env bash
+# Builds everything and runs all tests under Mono with xunit's console runner.
+set -euo pipefail
+top=$(cd "$(dirname "$0")" && pwd)
+export MONO_IOMAP=all
+dotnet build "$top/PCSWebService.slnx" -nologo -v q
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+out=$(mktemp)
+status=0
+mono "$runner" "$top/tests/PCSWebService.Tests/bin/Debug/net48/PCSWebService.Tests.dll" -noshadow "$@" | tee "$out" || status=$?
+summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$out" | tail -n 1)
+rm -f "$out"
+if [ -z "$summary" ]; then echo "Tests: 0 passed, 1 failed (the runner gave no summary)"; exit 1; fi
+total=$(echo "$summary" | sed -E 's/.*Total: ([0-9]+).*/\1/')
+errors=$(echo "$summary" | sed -E 's/.*Errors: ([0-9]+).*/\1/')
+failed=$(echo "$summary" | sed -E 's/.*Failed: ([0-9]+).*/\1/')
+skipped=$(echo "$summary" | sed -E 's/.*Skipped: ([0-9]+).*/\1/')
+echo "Tests: $((total - errors - failed - skipped)) passed, $((errors + failed)) failed, $skipped skipped"
+exit $status

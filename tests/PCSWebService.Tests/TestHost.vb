@@ -1,0 +1,36 @@
+Imports System.Configuration
+Imports System.IO
+Imports System.Web
+Imports System.Web.Hosting
+
+''' <summary>
+''' Makes a PCSWebServices instance as ASP.NET would for a request from 127.0.0.1, with
+''' HttpContext.Current set, since LogAccess reads the caller's address from it.
+''' </summary>
+Friend Module TestHost
+
+    Private ReadOnly ms_blnSettingsLoaded As Boolean = LoadSettings()
+
+    ''' <summary>
+    ''' Mono's settings provider reads only the runner's own config file, so the values of the
+    ''' tests' config are copied into My.Settings.
+    ''' </summary>
+    Private Function LoadSettings() As Boolean
+        Dim cssSection = CType(ConfigurationManager.GetSection("applicationSettings/PCSWebService.My.MySettings"), ClientSettingsSection)
+        For Each seSetting As SettingElement In cssSection.Settings
+            Global.PCSWebService.My.MySettings.Default(seSetting.Name) = seSetting.Value.ValueXml.InnerText
+        Next
+        Return True
+    End Function
+
+    Friend Function NewService() As PCSWebServices
+        HttpContext.Current = New HttpContext(New SimpleWorkerRequest("/", Path.GetTempPath(), "PCSWebServices.asmx", "", New StringWriter()))
+        Return New PCSWebServices()
+    End Function
+
+    Friend Function LogText() As String
+        Dim strFile As String = Path.Combine(Global.PCSWebService.My.MySettings.Default.LogPath, "Log.log")
+        Return If(File.Exists(strFile), File.ReadAllText(strFile), "")
+    End Function
+
+End Module
