@@ -2,7 +2,7 @@
 # Builds the web service and starts it: the SQL Server stand-in on 127.0.0.1:14330, Mono's
 # FastCGI host on 127.0.0.1:9000 and nginx on http://127.0.0.1:8080/PCSWebServices.asmx.
 # Runs in the foreground until interrupted, then stops what it started.
-#   PCS_DATA  data folder of the database stand-in (default ./data; a new one gets src/Database/*.sql)
+#   PCS_DATA  data folder of the SQL Server stand-in (default ./data; a new one gets src/Database/*.sql)
 set -euo pipefail
 top=$(cd "$(dirname "$0")" && pwd)
 export MONO_IOMAP=all
@@ -11,8 +11,11 @@ mkdir -p "$run"
 [ "${PCS_SKIP_BUILD:-}" = 1 ] || dotnet build "$top/PCSWebService.slnx" -nologo -v q
 
 pids=()
-stop() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
+db=""
+stop() { for p in "${pids[@]}" $db; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
 trap stop EXIT INT TERM
+
+db=$("$top/stubs/SqlServer/run.sh" "${PCS_DATA:-$top/data}" 14330 "$run/sqlserver.log")
 
 fastcgi-mono-server4 /applications=/:"$top/src" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
 pids+=($!)

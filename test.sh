@@ -6,6 +6,10 @@ export MONO_IOMAP=all
 dotnet build "$top/PCSWebService.slnx" -nologo -v q
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+# The tests' database: a fresh data folder of the SQL Server stand-in on port 14331.
+data=$(mktemp -d)
+db=$("$top/stubs/SqlServer/run.sh" "$data" 14331 "$data/sqlserver.log")
+trap 'kill "$db" 2>/dev/null || true; rm -rf "$data"' EXIT
 out=$(mktemp)
 status=0
 mono "$runner" "$top/tests/PCSWebService.Tests/bin/Debug/net48/PCSWebService.Tests.dll" -noshadow "$@" | tee "$out" || status=$?

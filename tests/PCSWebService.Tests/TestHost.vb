@@ -1,4 +1,5 @@
 Imports System.Configuration
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Web
 Imports System.Web.Hosting
@@ -27,6 +28,24 @@ Friend Module TestHost
         HttpContext.Current = New HttpContext(New SimpleWorkerRequest("/", Path.GetTempPath(), "PCSWebServices.asmx", "", New StringWriter()))
         Return New PCSWebServices()
     End Function
+
+    ''' <summary>
+    ''' Runs a statement on database PCS, or SMS, to set up or read back a test's rows.
+    ''' </summary>
+    Friend Function RunSql(strSql As String, Optional blnSMS As Boolean = False) As Object
+        Dim stSettings = Global.PCSWebService.My.MySettings.Default
+        Using scConnection As New SqlConnection(If(ms_blnSettingsLoaded AndAlso blnSMS, stSettings.ConnectionStringSMS, stSettings.ConnectionString))
+            scConnection.Open()
+            Using cmd As New SqlCommand(strSql, scConnection)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Friend Sub SetConfig(strKey As String, strValue As String)
+        RunSql("DELETE FROM CONFIG WHERE fldConfigKey = '" & strKey & "'")
+        RunSql("INSERT INTO CONFIG (fldConfigKey, fldConfigValue) VALUES ('" & strKey & "', '" & strValue & "')")
+    End Sub
 
     Friend Function LogText() As String
         Dim strFile As String = Path.Combine(Global.PCSWebService.My.MySettings.Default.LogPath, "Log.log")
