@@ -59,6 +59,7 @@ Public Class Catalog
     Public ReadOnly Name As String
     Public ReadOnly Connection As SqliteConnection
     Private ReadOnly m_dicColumnTypes As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private m_blnFormatOnly As Boolean
 
     Public Sub New(strDataFolder As String, strName As String)
         Name = strName
@@ -67,6 +68,7 @@ Public Class Catalog
         Connection.Open()
         Connection.CreateFunction(Of Object, Object)("tds_datetime", Function(objValue) NormalizeDate(objValue), True)
         Connection.CreateFunction("tds_now", Function() Date.Now.ToString(DateFormat, CultureInfo.InvariantCulture), False)
+        Connection.CreateFunction("tds_trancount", Function() If(InTransaction(), 1, 0), False)
         Run("PRAGMA journal_mode=WAL")
         Run("CREATE TABLE IF NOT EXISTS __procedures (name TEXT PRIMARY KEY COLLATE NOCASE, parameters TEXT, body TEXT)")
     End Sub
@@ -97,8 +99,13 @@ Public Class Catalog
                 lstResults.Add(New StatementResult())
             ElseIf lstWords(0).IsWord("EXEC") OrElse lstWords(0).IsWord("EXECUTE") Then
                 ExecuteStatement(lstWords, dicParams, lstResults)
+            ElseIf lstWords(0).IsWord("SET") Then
+                ' SET FMTONLY ON: the selects that follow give their columns without rows.
+                If lstWords(1).IsWord("FMTONLY") Then m_blnFormatOnly = lstWords(2).IsWord("ON")
             Else
-                lstResults.Add(RunStatement(Translate(lstStatement), dicParams, CommandOf(lstWords(0))))
+                Dim srResult As StatementResult = RunStatement(Translate(lstStatement), dicParams, CommandOf(lstWords(0)))
+                If m_blnFormatOnly Then srResult.Rows.Clear()
+                lstResults.Add(srResult)
             End If
         Next
     End Sub
@@ -322,26 +329,58 @@ Public Class Catalog
     ''' EXEC name value, ... or EXEC name @p = value, ... in a batch.
     ''' </summary>
     Private Sub ExecuteStatement(lstWords As List(Of SqlToken), dicParams As Dictionary(Of String, Object), lstResults As List(Of StatementResult))
-        Dim spProc As StoredProcedure = FindProcedure(ProcedureName(lstWords.GetRange(1, 1)))
-        If spProc Is Nothing Then Throw New InvalidOperationException("Could not find stored procedure '" & lstWords(1).Value & "'.")
+        Dim intArgs As Integer = 1
+        While intArgs < lstWords.Count AndAlso (lstWords(intArgs).Name IsNot Nothing OrElse lstWords(intArgs).IsSymbol("."))
+            intArgs += 1
+        End While
+        Dim strName As String = ProcedureName(lstWords.GetRange(1, intArgs - 1))
+        If strName.Equals("sp_tablecollations_100", StringComparison.OrdinalIgnoreCase) Then
+            lstResults.Add(TableCollations(ProcedureName(Tokenize(lstWords(intArgs).Value.Trim("'"c)))))
+            Return
+        End If
+        Dim spProc As StoredProcedure = FindProcedure(strName)
+        If spProc Is Nothing Then Throw New InvalidOperationException("Could not find stored procedure '" & strName & "'.")
         Dim dicArgs As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Dim lstArgs As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
-        For Each tk In lstWords.Skip(2)
+        For Each tk In lstWords.Skip(intArgs)
             If tk.IsSymbol(",") Then lstArgs.Add(New List(Of SqlToken)) Else lstArgs.Last().Add(tk)
         Next
         For intIndex As Integer = 0 To lstArgs.Count - 1
             Dim lstArg = lstArgs(intIndex)
             If lstArg.Count = 0 Then Continue For
-            Dim strName As String = If(intIndex < spProc.Parameters.Count, spProc.Parameters(intIndex).Name, Nothing)
+            Dim strParam As String = If(intIndex < spProc.Parameters.Count, spProc.Parameters(intIndex).Name, Nothing)
             If lstArg.Count > 2 AndAlso lstArg(0).Kind = TokenKind.Variable AndAlso lstArg(1).IsSymbol("=") Then
-                strName = lstArg(0).Value
+                strParam = lstArg(0).Value
                 lstArg = lstArg.Skip(2).ToList()
             End If
             Dim srValue As StatementResult = RunStatement("SELECT " & Join(lstArg), dicParams, 0)
-            dicArgs(strName) = srValue.Rows(0)(0)
+            dicArgs(strParam) = srValue.Rows(0)(0)
         Next
         ExecuteProcedure(spProc, dicArgs, lstResults)
     End Sub
+
+    ''' <summary>
+    ''' What SqlBulkCopy asks before it copies: one row per column of the table; no column
+    ''' carries a collation of its own.
+    ''' </summary>
+    Private Function TableCollations(strTable As String) As StatementResult
+        Dim srResult As New StatementResult With {.Command = &HC1, .HasCount = True, .Columns = New List(Of ResultColumn) From {
+            New ResultColumn With {.Name = "colid", .Kind = SqlKind.Int4},
+            New ResultColumn With {.Name = "name", .Kind = SqlKind.NVarChar},
+            New ResultColumn With {.Name = "tds_collation", .Kind = SqlKind.NVarChar},
+            New ResultColumn With {.Name = "collation", .Kind = SqlKind.NVarChar}}}
+        Using cmd = Connection.CreateCommand()
+            cmd.CommandText = "SELECT cid + 1, name FROM pragma_table_info(@table)"
+            cmd.Parameters.AddWithValue("@table", strTable)
+            Using rdr = cmd.ExecuteReader()
+                While rdr.Read()
+                    srResult.Rows.Add({rdr.GetInt64(0), rdr.GetString(1), DBNull.Value, DBNull.Value})
+                End While
+            End Using
+        End Using
+        srResult.RowCount = srResult.Rows.Count
+        Return srResult
+    End Function
 
     Public Sub BeginTransaction()
         Run("BEGIN")

@@ -148,8 +148,9 @@ Public Module SqlTranslator
             End If
             If intDepth = 0 AndAlso tk.Kind = TokenKind.Word AndAlso strFirst IsNot Nothing AndAlso strFirst <> "CREATE" Then
                 Dim strWord As String = tk.Value.ToUpperInvariant()
-                Dim blnStarts As Boolean = ms_astrStatementWords.Contains(strWord) AndAlso
-                    Not (strWord = "DELETE" AndAlso tkPrevious IsNot Nothing AndAlso tkPrevious.IsWord("ON"))
+                Dim blnStarts As Boolean = (ms_astrStatementWords.Contains(strWord) AndAlso
+                    Not (strWord = "DELETE" AndAlso tkPrevious IsNot Nothing AndAlso tkPrevious.IsWord("ON"))) OrElse
+                    (strWord = "SET" AndAlso strFirst <> "UPDATE")
                 If strWord = "SELECT" Then
                     blnStarts = Not (tkPrevious IsNot Nothing AndAlso (tkPrevious.IsWord("UNION") OrElse tkPrevious.IsWord("ALL") OrElse tkPrevious.IsWord("EXCEPT") OrElse tkPrevious.IsWord("INTERSECT") OrElse tkPrevious.IsSymbol("("))) AndAlso
                         Not (strFirst = "INSERT" AndAlso Not blnValuesSeen)
@@ -220,6 +221,8 @@ Public Module SqlTranslator
                 lst.RemoveRange(i + 1, j - i)
             ElseIf tk.Kind = TokenKind.Variable AndAlso tk.Value.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase) Then
                 lst(i) = New SqlToken(TokenKind.Word, "last_insert_rowid()")
+            ElseIf tk.Kind = TokenKind.Variable AndAlso tk.Value.Equals("@@TRANCOUNT", StringComparison.OrdinalIgnoreCase) Then
+                lst(i) = New SqlToken(TokenKind.Word, "tds_trancount()")
             ElseIf tk.IsWord("SCOPE_IDENTITY") OrElse tk.IsWord("GETDATE") Then
                 Dim k As Integer = NextIndex(lst, j)
                 If j < lst.Count AndAlso lst(j).IsSymbol("(") AndAlso k < lst.Count AndAlso lst(k).IsSymbol(")") Then

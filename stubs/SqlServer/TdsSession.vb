@@ -270,7 +270,7 @@ Public Class TdsSession
                     dicParams(p.Name) = p.Value
                 Next
                 m_catalog.Execute(CStr(lstParams(0).Value), dicParams, lstResults)
-            ElseIf strProc.EndsWith("sp_procedure_params_managed", StringComparison.OrdinalIgnoreCase) OrElse strProc.EndsWith("sp_procedure_params_100_managed", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf Catalog.ProcedureName(Tokenize(strProc)).StartsWith("sp_procedure_params_", StringComparison.OrdinalIgnoreCase) Then
                 lstResults.Add(ProcedureParameters(CStr(lstParams(0).Value)))
             Else
                 Dim spProc As StoredProcedure = m_catalog.FindProcedure(Catalog.ProcedureName(Tokenize(strProc)))
