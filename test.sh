@@ -12,6 +12,7 @@ db=$("$top/stubs/SqlServer/run.sh" "$data" 14331 "$data/sqlserver.log")
 trap 'kill "$db" 2>/dev/null || true; rm -rf "$data"' EXIT
 out=$(mktemp)
 status=0
+cd "$data"
 mono "$runner" "$top/tests/PCSWebService.Tests/bin/Debug/net48/PCSWebService.Tests.dll" -noshadow "$@" | tee "$out" || status=$?
 summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$out" | tail -n 1)
 rm -f "$out"
