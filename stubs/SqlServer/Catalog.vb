@@ -140,7 +140,7 @@ Public Class Catalog
                         rdr.GetValues(aobjRow)
                         srResult.Rows.Add(aobjRow)
                     End While
-                    srResult.Columns = DescribeColumns(rdr, srResult.Rows)
+                    srResult.Columns = DescribeColumns(rdr, srResult.Rows, TargetTable(strSql))
                     srResult.RowCount = srResult.Rows.Count
                     srResult.HasCount = True
                     ' SELECT's count is not a count of rows changed.
@@ -158,7 +158,16 @@ Public Class Catalog
     ''' A column of a table keeps the type it was declared with; a computed column (COUNT, MAX,
     ''' SUM, SCOPE_IDENTITY ...) is typed from its values.
     ''' </summary>
-    Private Function DescribeColumns(rdr As SqliteDataReader, lstRows As List(Of Object())) As List(Of ResultColumn)
+    ''' <summary>
+    ''' The table an INSERT, UPDATE or DELETE writes, whose columns its RETURNING gives back.
+    ''' </summary>
+    Private Shared Function TargetTable(strSql As String) As String
+        Dim lstWords = Tokenize(strSql).Where(Function(t) t.Kind <> TokenKind.Space).ToList()
+        If lstWords.Count < 3 OrElse Not (lstWords(0).IsWord("UPDATE") OrElse lstWords(0).IsWord("INSERT") OrElse lstWords(0).IsWord("DELETE")) Then Return Nothing
+        Return lstWords.Skip(1).FirstOrDefault(Function(t) t.Name IsNot Nothing AndAlso Not t.IsWord("INTO") AndAlso Not t.IsWord("FROM"))?.Name
+    End Function
+
+    Private Function DescribeColumns(rdr As SqliteDataReader, lstRows As List(Of Object()), strTarget As String) As List(Of ResultColumn)
         Dim lstColumns As New List(Of ResultColumn)
         Dim dtSchema As Data.DataTable = rdr.GetSchemaTable()
         For i As Integer = 0 To rdr.FieldCount - 1
@@ -166,7 +175,11 @@ Public Class Catalog
             Dim strTable As String = TryCast(dtSchema.Rows(i)("BaseTableName"), String)
             Dim strColumn As String = TryCast(dtSchema.Rows(i)("BaseColumnName"), String)
             Dim strDeclared As String = Nothing
-            If Not String.IsNullOrEmpty(strTable) AndAlso Not String.IsNullOrEmpty(strColumn) Then strDeclared = DeclaredType(strTable, strColumn)
+            If Not String.IsNullOrEmpty(strTable) AndAlso Not String.IsNullOrEmpty(strColumn) Then
+                strDeclared = DeclaredType(strTable, strColumn)
+            ElseIf strTarget IsNot Nothing Then
+                strDeclared = DeclaredType(strTarget, rcColumn.Name)
+            End If
             If strDeclared IsNot Nothing Then
                 SetKind(rcColumn, strDeclared, lstRows, i)
             Else
