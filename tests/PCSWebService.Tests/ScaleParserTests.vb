@@ -73,4 +73,16 @@ Public Class ScaleParserTests
         Assert.Equal(0F, svc.FindAveryBerkelTareWeight("1.0 kg " & vbCrLf))
     End Sub
 
+    <Fact>
+    Public Sub CarcassScaleIsRefusedWithoutTheSerialPortLicence()
+        SetConfig("BoningEntryScaleType", "TOLEDO")
+        SetConfig("BoningEntryCartonScalePort", "COM3")
+        SetConfig("BoningEntryCartonScaleBaud", "9600")
+        SetConfig("BoningEntryCartonScaleDataBits", "8")
+        SetConfig("BoningEntryCartonScaleParity", "None")
+        SetConfig("BoningEntryCartonScaleStopBits", "1")
+        Assert.Equal(0D, NewService().GetBoningRoomEntryCarcassWeight())
+        Assert.Contains("Exception in GetBoningRoomEntryCarcassWeight: System.InvalidOperationException: SerialNET: no valid licence key", LogText())
+    End Sub
+
 End Class

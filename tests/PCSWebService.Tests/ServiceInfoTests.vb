@@ -23,7 +23,11 @@ Public Class ServiceInfoTests
         Dim strMarker As String = Guid.NewGuid().ToString("N")
         Logging.LogAccess("Access" & strMarker)
         Logging.LogException(New InvalidOperationException("Failure" & strMarker), "Caller" & strMarker)
+        Logging.LogAuthFailure("Denied" & strMarker)
+        Logging.LogDebug("Debug" & strMarker)
         Dim strLog As String = LogText()
+        Assert.Contains("WARNING Request ""Denied" & strMarker & """ from 127.0.0.1 was denied", strLog)
+        Assert.Contains("DEBUG Debug" & strMarker, strLog)
         Assert.Contains("INFO Request ""Access" & strMarker & """ from 127.0.0.1", strLog)
         Assert.Contains("ERROR Exception in Caller" & strMarker & ": System.InvalidOperationException: Failure" & strMarker, strLog)
     End Sub
