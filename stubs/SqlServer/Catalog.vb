@@ -297,18 +297,7 @@ Public Class Catalog
             Using rdr = cmd.ExecuteReader()
                 If Not rdr.Read() Then Return Nothing
                 Dim spProc As New StoredProcedure With {.Name = rdr.GetString(0), .Body = rdr.GetString(2)}
-                Dim lstParts As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
-                Dim intDepth As Integer = 0
-                For Each tk In Tokenize(rdr.GetString(1)).Where(Function(t) t.Kind <> TokenKind.Space)
-                    If tk.IsSymbol("(") Then intDepth += 1
-                    If tk.IsSymbol(")") Then intDepth -= 1
-                    If intDepth = 0 AndAlso tk.IsSymbol(",") Then
-                        lstParts.Add(New List(Of SqlToken))
-                    Else
-                        lstParts.Last().Add(tk)
-                    End If
-                Next
-                For Each lstPart In lstParts.Where(Function(p) p.Count > 1)
+                For Each lstPart In SplitAtCommas(Tokenize(rdr.GetString(1)).Where(Function(t) t.Kind <> TokenKind.Space)).Where(Function(p) p.Count > 1)
                     Dim ppParam As New ProcedureParameter With {.Name = lstPart(0).Value, .TypeName = lstPart(1).Value.ToLowerInvariant()}
                     Dim lstNumbers = lstPart.Where(Function(t) t.Kind = TokenKind.Number).Select(Function(t) CInt(t.Value)).ToList()
                     If ppParam.TypeName = "decimal" OrElse ppParam.TypeName = "numeric" Then
@@ -354,10 +343,7 @@ Public Class Catalog
         Dim spProc As StoredProcedure = FindProcedure(strName)
         If spProc Is Nothing Then Throw New InvalidOperationException("Could not find stored procedure '" & strName & "'.")
         Dim dicArgs As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        Dim lstArgs As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
-        For Each tk In lstWords.Skip(intArgs)
-            If tk.IsSymbol(",") Then lstArgs.Add(New List(Of SqlToken)) Else lstArgs.Last().Add(tk)
-        Next
+        Dim lstArgs = SplitAtCommas(lstWords.Skip(intArgs))
         For intIndex As Integer = 0 To lstArgs.Count - 1
             Dim lstArg = lstArgs(intIndex)
             If lstArg.Count = 0 Then Continue For

@@ -175,6 +175,24 @@ Public Module SqlTranslator
         If lstStatement.Any(Function(tk) tk.Kind <> TokenKind.Space) Then lstStatements.Add(lstStatement)
     End Sub
 
+    ''' <summary>
+    ''' The parts of a list (arguments, columns, parameters) between its commas outside parentheses.
+    ''' </summary>
+    Public Function SplitAtCommas(lstTokens As IEnumerable(Of SqlToken)) As List(Of List(Of SqlToken))
+        Dim lstParts As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
+        Dim intDepth As Integer = 0
+        For Each tk In lstTokens
+            If tk.IsSymbol("(") Then intDepth += 1
+            If tk.IsSymbol(")") Then intDepth -= 1
+            If intDepth = 0 AndAlso tk.IsSymbol(",") Then
+                lstParts.Add(New List(Of SqlToken))
+            Else
+                lstParts.Last().Add(tk)
+            End If
+        Next
+        Return lstParts
+    End Function
+
     Public Function Join(lstTokens As IEnumerable(Of SqlToken)) As String
         Return String.Concat(lstTokens.Select(Function(tk) tk.Value)).Trim()
     End Function
@@ -234,17 +252,8 @@ Public Module SqlTranslator
                 Dim intType As Integer = NextIndex(lst, j)
                 Dim intClose As Integer = Closing(lst, j)
                 If intType < lst.Count AndAlso (lst(intType).IsWord("DATETIME") OrElse lst(intType).IsWord("DATETIME2") OrElse lst(intType).IsWord("DATE")) Then
-                    Dim lstArgs As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
-                    Dim intDepth As Integer = 0
-                    For k As Integer = NextIndex(lst, intType) + 1 To intClose - 1
-                        If lst(k).IsSymbol("(") Then intDepth += 1
-                        If lst(k).IsSymbol(")") Then intDepth -= 1
-                        If intDepth = 0 AndAlso lst(k).IsSymbol(",") Then
-                            lstArgs.Add(New List(Of SqlToken))
-                        Else
-                            lstArgs.Last().Add(lst(k))
-                        End If
-                    Next
+                    Dim intFirst As Integer = NextIndex(lst, intType) + 1
+                    Dim lstArgs = SplitAtCommas(lst.GetRange(intFirst, intClose - intFirst))
                     Dim lstNew As New List(Of SqlToken) From {New SqlToken(TokenKind.Word, "tds_datetime"), New SqlToken(TokenKind.Symbol, "(")}
                     lstNew.AddRange(lstArgs(0))
                     lstNew.Add(New SqlToken(TokenKind.Symbol, ")"))
@@ -319,17 +328,7 @@ Public Module SqlTranslator
         Dim intOpen As Integer = lst.FindIndex(Function(t) t.IsSymbol("("))
         Dim intClose As Integer = Closing(lst, intOpen)
         strTable = lst.GetRange(0, intOpen).Where(Function(t) t.Name IsNot Nothing).Last().Name
-        Dim lstColumns As New List(Of List(Of SqlToken)) From {New List(Of SqlToken)}
-        Dim intDepth As Integer = 0
-        For k As Integer = intOpen + 1 To intClose - 1
-            If lst(k).IsSymbol("(") Then intDepth += 1
-            If lst(k).IsSymbol(")") Then intDepth -= 1
-            If intDepth = 0 AndAlso lst(k).IsSymbol(",") Then
-                lstColumns.Add(New List(Of SqlToken))
-            Else
-                lstColumns.Last().Add(lst(k))
-            End If
-        Next
+        Dim lstColumns = SplitAtCommas(lst.GetRange(intOpen + 1, intClose - intOpen - 1))
         Dim lstDefs As New List(Of String)
         For Each lstColumn In lstColumns
             If lstColumn.Count = 0 Then Continue For
