@@ -310,18 +310,9 @@ Public Module SqlTranslator
     End Function
 
     ''' <summary>
-    ''' The columns of a T-SQL CREATE TABLE, with their declared types as written.
-    ''' </summary>
-    Public Class ColumnDefinition
-        Public Name As String
-        Public TypeName As String
-        Public Tokens As New List(Of SqlToken)
-    End Class
-
-    ''' <summary>
     ''' Rewrites CREATE TABLE for SQLite: the declared types stay, so that results keep their SQL
     ''' Server types; IDENTITY becomes INTEGER PRIMARY KEY AUTOINCREMENT, and text compares
-    ''' without regard to case. Date-time columns are given back in strDateColumns.
+    ''' without regard to case. Date-time columns are given back in lstDateColumns.
     ''' </summary>
     Public Function TranslateCreateTable(lstStatement As List(Of SqlToken), ByRef strTable As String, lstDateColumns As List(Of String)) As String
         Dim lst = lstStatement.Where(Function(t) t.Kind <> TokenKind.Space).ToList()

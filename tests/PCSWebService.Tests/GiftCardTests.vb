@@ -6,8 +6,7 @@ Imports System.Data.SqlClient
 Public Class GiftCardTests
 
     Private Shared Function OpenSMS() As SqlConnection
-        NewService()
-        Dim scConnection As New SqlConnection(Global.PCSWebService.My.MySettings.Default.ConnectionStringSMS)
+        Dim scConnection As New SqlConnection(Settings().ConnectionStringSMS)
         scConnection.Open()
         Return scConnection
     End Function

@@ -24,7 +24,16 @@ Friend Module TestHost
         Return True
     End Function
 
+    ''' <summary>
+    ''' My.Settings with the tests' values; reading the field first has them loaded.
+    ''' </summary>
+    Friend Function Settings() As Global.PCSWebService.My.MySettings
+        If Not ms_blnSettingsLoaded Then Throw New InvalidOperationException("The tests' settings are not loaded.")
+        Return Global.PCSWebService.My.MySettings.Default
+    End Function
+
     Friend Function NewService() As PCSWebServices
+        Settings()
         HttpContext.Current = New HttpContext(New SimpleWorkerRequest("/", Path.GetTempPath(), "PCSWebServices.asmx", "", New StringWriter()))
         Return New PCSWebServices()
     End Function
@@ -33,8 +42,7 @@ Friend Module TestHost
     ''' Runs a statement on database PCS, or SMS, to set up or read back a test's rows.
     ''' </summary>
     Friend Function RunSql(strSql As String, Optional blnSMS As Boolean = False) As Object
-        Dim stSettings = Global.PCSWebService.My.MySettings.Default
-        Using scConnection As New SqlConnection(If(ms_blnSettingsLoaded AndAlso blnSMS, stSettings.ConnectionStringSMS, stSettings.ConnectionString))
+        Using scConnection As New SqlConnection(If(blnSMS, Settings().ConnectionStringSMS, Settings().ConnectionString))
             scConnection.Open()
             Using cmd As New SqlCommand(strSql, scConnection)
                 Return cmd.ExecuteScalar()
@@ -48,7 +56,7 @@ Friend Module TestHost
     End Sub
 
     Friend Function LogText() As String
-        Dim strFile As String = Path.Combine(Global.PCSWebService.My.MySettings.Default.LogPath, "Log.log")
+        Dim strFile As String = Path.Combine(Settings().LogPath, "Log.log")
         Return If(File.Exists(strFile), File.ReadAllText(strFile), "")
     End Function
 
