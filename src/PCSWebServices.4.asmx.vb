@@ -140,7 +140,7 @@ Partial Public Class PCSWebServices
 
             If lngSMSOrderID <= 0 Then
                 blnNewOrder = True
-                lngSMSOrderID = InsertNewSMSOrder(lngFixedCustomerCompany, Date.Now, "", "", strOrderNote)
+                lngSMSOrderID = InsertNewSMSOrder(lngFixedCustomerCompany, dteDate, "", "", strOrderNote)
             End If
 
             If Not blnNewOrder Then

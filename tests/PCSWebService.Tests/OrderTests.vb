@@ -128,14 +128,15 @@ Public Class OrderTests
         dtLines.Columns.Add("Weight", GetType(Decimal))
         dtLines.Rows.Add(9300000000701L, 1D, 2.5D)
         Dim svc = NewService()
+        Dim dteTomorrow As Date = Date.Today.AddDays(1)
 
-        svc.UploadFixedCustomerOrder(dsUpload, Date.Today)
+        svc.UploadFixedCustomerOrder(dsUpload, dteTomorrow)
         Dim lngOrder As Long = CLng(RunSql("SELECT OrderID FROM Orders WHERE CompanyID = 34", True))
-        Assert.Equal("Standing order", RunSql("SELECT OrderNote FROM Orders WHERE OrderID = " & lngOrder, True))
+        Assert.Equal("Standing order|" & Format(dteTomorrow, "yyyy-MM-dd") & " 00:00:00.000", RunSql("SELECT OrderNote || '|' || OrderCheckoutDate FROM Orders WHERE OrderID = " & lngOrder, True))
         Assert.Equal({lngRump & ":0.00x1/2.5kg/True/KG"}, OrderLines(lngOrder))
 
         dtLines.Rows.Add(9300000000702L, 3D, 0D)
-        svc.UploadFixedCustomerOrder(dsUpload, Date.Today)
+        svc.UploadFixedCustomerOrder(dsUpload, dteTomorrow)
         Assert.Equal(1L, CLng(RunSql("SELECT COUNT(*) FROM Orders WHERE CompanyID = 34", True)))
         Assert.Equal({lngRump & ":0.00x2/5kg/True/KG", lngMince & ":0.00x3/0kg/False/KG"}, OrderLines(lngOrder))
     End Sub
