@@ -235,7 +235,6 @@ Partial Public Class PCSWebServices
         If TypeOf TableName Is [String] Then
             Dim tbl As DataTable = ds.Tables(TableName)
             Dim ret_val As Boolean = DAHandler.SubmitChanges(tbl, My.Settings.ConnectionString, updateCommandName, insertCommandName, deleteCommandName)
-            ds.Tables(TableName) = tbl
             result = ret_val
         End If
 

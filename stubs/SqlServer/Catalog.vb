@@ -51,6 +51,7 @@ Public Class ProcedureParameter
     Public Precision As Integer
     Public Scale As Integer
     Public IsOutput As Boolean
+    Public HasDefault As Boolean
 End Class
 
 Public Class Catalog
@@ -307,6 +308,7 @@ Public Class Catalog
                         ppParam.Size = lstNumbers(0)
                     End If
                     ppParam.IsOutput = lstPart.Any(Function(t) t.IsWord("OUTPUT") OrElse t.IsWord("OUT"))
+                    ppParam.HasDefault = lstPart.Any(Function(t) t.IsSymbol("="))
                     spProc.Parameters.Add(ppParam)
                 Next
                 Return spProc
@@ -315,13 +317,16 @@ Public Class Catalog
     End Function
 
     ''' <summary>
-    ''' Runs a procedure's body with its parameters bound from the given values by name.
+    ''' Runs a procedure's body with its parameters bound from the given values by name;
+    ''' a parameter without a default must be given one.
     ''' </summary>
     Public Sub ExecuteProcedure(spProc As StoredProcedure, dicArgs As Dictionary(Of String, Object), lstResults As List(Of StatementResult))
         Dim dicParams As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         For Each ppParam In spProc.Parameters
             Dim objValue As Object = Nothing
-            dicArgs.TryGetValue(ppParam.Name, objValue)
+            If Not dicArgs.TryGetValue(ppParam.Name, objValue) AndAlso Not ppParam.HasDefault Then
+                Throw New InvalidOperationException("Procedure or function '" & spProc.Name & "' expects parameter '" & ppParam.Name & "', which was not supplied.")
+            End If
             dicParams(ppParam.Name) = If(objValue, DBNull.Value)
         Next
         Execute(spProc.Body, dicParams, lstResults)

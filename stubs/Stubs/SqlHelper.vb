@@ -114,8 +114,9 @@ Namespace Microsoft.ApplicationBlocks.Data
         End Function
 
         ''' <summary>
-        ''' The procedure's parameters are found on the server and filled in order with the values;
-        ''' a value that is itself a SqlParameter gives its Value.
+        ''' The procedure's parameters are found on the server and filled in order with the values,
+        ''' which must be as many; a value that is itself a SqlParameter gives its Value.
+        ''' With no values the procedure is called without parameters.
         ''' </summary>
         Private Shared Function ProcedureParameters(scConnection As SqlConnection, strSpName As String, aobjValues As Object()) As SqlParameter()
             If aobjValues Is Nothing OrElse aobjValues.Length = 0 Then Return New SqlParameter() {}
@@ -128,7 +129,8 @@ Namespace Microsoft.ApplicationBlocks.Data
                 Next
                 cmd.Parameters.Clear()
             End Using
-            For intIndex As Integer = 0 To Math.Min(lstParams.Count, aobjValues.Length) - 1
+            If lstParams.Count <> aobjValues.Length Then Throw New ArgumentException("Parameter count does not match Parameter Value count.")
+            For intIndex As Integer = 0 To lstParams.Count - 1
                 Dim objValue As Object = aobjValues(intIndex)
                 If TypeOf objValue Is SqlParameter Then objValue = DirectCast(objValue, SqlParameter).Value
                 lstParams(intIndex).Value = If(objValue, DBNull.Value)

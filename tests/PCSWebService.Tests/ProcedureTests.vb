@@ -26,11 +26,19 @@ Public Class ProcedureTests
     End Sub
 
     <Fact>
-    Public Sub UpdateDataSetInsertsChangesAndDeletesRowsThroughTheProcedures()
+    Public Sub ProcedureCallsWithTooFewValuesAreRefused()
         Dim svc = NewService()
+        Assert.True(svc.ExecuteSQLStatement("CREATE PROCEDURE TestSetKillGrade @KillNumber bigint, @Grade varchar(10) AS UPDATE [KILL] SET fldKillNote = @Grade WHERE fldKillNumber = @KillNumber"))
+        Assert.Throws(Of ArgumentException)(Function() svc.ExecuteNonQuery("", "TestSetKillGrade", {4201L}))
+        Dim exMissing = Assert.Throws(Of SqlClient.SqlException)(Function() svc.GetDataSet("", "TestSetKillGrade", New Object() {}))
+        Assert.Contains("expects parameter '@KillNumber', which was not supplied", exMissing.Message)
+    End Sub
+
+    Private Shared Function PalletsThroughTheProcedures(svc As PCSWebServices) As DataSet
         Assert.True(svc.ExecuteSQLStatement("CREATE PROCEDURE TestInsertPallet @fldPalletProductCode varchar(15), @fldPalletQuantity int AS INSERT INTO PALLET (fldPalletProductCode, fldPalletQuantity) VALUES (@fldPalletProductCode, @fldPalletQuantity)"))
         Assert.True(svc.ExecuteSQLStatement("CREATE PROCEDURE TestUpdatePallet @fldPalletID int, @fldPalletProductCode varchar(15), @fldPalletQuantity int AS UPDATE PALLET SET fldPalletProductCode = @fldPalletProductCode, fldPalletQuantity = @fldPalletQuantity WHERE fldPalletID = @fldPalletID"))
         Assert.True(svc.ExecuteSQLStatement("CREATE PROCEDURE TestDeletePallet @fldPalletID int AS DELETE FROM PALLET WHERE fldPalletID = @fldPalletID"))
+        RunSql("DELETE FROM PALLET WHERE fldPalletProductCode LIKE 'UDS-%'")
         RunSql("INSERT INTO PALLET (fldPalletProductCode, fldPalletQuantity) VALUES ('UDS-CHANGE', 1)")
         RunSql("INSERT INTO PALLET (fldPalletProductCode, fldPalletQuantity) VALUES ('UDS-DELETE', 2)")
         Dim dsPallets As DataSet = svc.GetDataSet2("SELECT fldPalletID, fldPalletProductCode, fldPalletQuantity FROM PALLET WHERE fldPalletProductCode LIKE 'UDS-%' ORDER BY fldPalletID")
@@ -39,11 +47,29 @@ Public Class ProcedureTests
         dtPallets.Rows(0)("fldPalletQuantity") = 11
         dtPallets.Rows(1).Delete()
         dtPallets.Rows.Add(0, "UDS-NEW", 3)
+        Return dsPallets
+    End Function
 
-        Assert.True(svc.UpdateDataSet("", "TestInsertPallet", "TestDeletePallet", "TestUpdatePallet", dsPallets, 0))
-
+    Private Shared Function SavedPallets(svc As PCSWebServices) As String()
         Dim dsAfter As DataSet = svc.GetDataSet2("SELECT fldPalletProductCode, fldPalletQuantity FROM PALLET WHERE fldPalletProductCode LIKE 'UDS-%' ORDER BY fldPalletID")
-        Assert.Equal({"UDS-CHANGE=11", "UDS-NEW=3"}, dsAfter.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0) & "=" & r(1)).ToArray())
+        Return dsAfter.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0) & "=" & r(1))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub UpdateDataSetInsertsChangesAndDeletesRowsThroughTheProcedures()
+        Dim svc = NewService()
+        Dim dsPallets As DataSet = PalletsThroughTheProcedures(svc)
+        Assert.True(svc.UpdateDataSet("", "TestInsertPallet", "TestDeletePallet", "TestUpdatePallet", dsPallets, 0))
+        Assert.Equal({"UDS-CHANGE=11", "UDS-NEW=3"}, SavedPallets(svc))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDataSetFindsTheTableByName()
+        Dim svc = NewService()
+        Dim dsPallets As DataSet = PalletsThroughTheProcedures(svc)
+        dsPallets.Tables(0).TableName = "Pallets"
+        Assert.True(svc.UpdateDataSet("", "TestInsertPallet", "TestDeletePallet", "TestUpdatePallet", dsPallets, "Pallets"))
+        Assert.Equal({"UDS-CHANGE=11", "UDS-NEW=3"}, SavedPallets(svc))
     End Sub
 
     <Fact>
