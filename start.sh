@@ -17,9 +17,12 @@ trap stop EXIT INT TERM
 
 db=$("$top/stubs/SqlServer/run.sh" "${PCS_DATA:-$top/data}" 14330 "$run/sqlserver.log")
 
-# The service writes label data to a fixed Windows path, which Mono (MONO_IOMAP) takes as a path
-# under its current directory; labels print through stubs/bartender (CONFIG ServerBartenderPath).
-mkdir -p "$run/c:/program files/valtatia pty ltd/plant control system"
+# The service writes label data and the product synchronisation's status log to fixed Windows
+# paths, which Mono (MONO_IOMAP) takes as paths under its current directory; it matches the drive
+# "c:" or "C:" by its exact case, so one is a link to the other. Labels print through
+# stubs/bartender (CONFIG ServerBartenderPath).
+mkdir -p "$run/c:/program files/valtatia pty ltd/plant control system" "$run/c:/Web Service Log"
+ln -sfnT c: "$run/C:"
 export BARTENDER_PRINT_LOG="${BARTENDER_PRINT_LOG:-$run/bartender-print.log}"
 (cd "$run" && exec fastcgi-mono-server4 /applications=/:"$top/src" /socket=tcp:127.0.0.1:9000) > "$run/fastcgi.log" 2>&1 &
 pids+=($!)

@@ -10,6 +10,11 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 data=$(mktemp -d)
 db=$("$top/stubs/SqlServer/run.sh" "$data" 14331 "$data/sqlserver.log")
 trap 'kill "$db" 2>/dev/null || true; rm -rf "$data"' EXIT
+# The status log folder of Sync_Products_Dataset, made as start.sh makes it, under the tests'
+# working directory (the runner's: the test assembly's folder).
+tests="$top/tests/PCSWebService.Tests/bin/Debug/net48"
+mkdir -p "$tests/c:/Web Service Log"
+ln -sfnT c: "$tests/C:"
 out=$(mktemp)
 status=0
 cd "$data"

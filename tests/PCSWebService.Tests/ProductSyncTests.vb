@@ -1,3 +1,5 @@
+Imports System.IO
+
 ''' <summary>
 ''' Products sent by the head office, inserted or updated by PLU in database SMS.
 ''' </summary>
@@ -74,7 +76,12 @@ Public Class ProductSyncTests
         dtChanged.Rows(1)("ProductPLUCode") = DBNull.Value
         Dim dsChanged As New DataSet()
         dsChanged.Tables.Add(dtChanged)
+        ' Each row's status line is also appended to C:\Web Service Log\PCSWS_Log.txt, which on
+        ' Mono is under the working directory, where test.sh makes its folder.
+        Dim strStatusLog As String = Path.Combine(Environment.CurrentDirectory, "C:", "Web Service Log", "PCSWS_Log.txt")
+        File.Delete(strStatusLog)
         Dim astrLines As String() = svc.Sync_Products_Dataset(dsChanged).Split(vbTab)
+        Assert.Equal(astrLines, File.ReadAllLines(strStatusLog))
         Assert.EndsWith(",SYNC-3,,,,Sync Successfully", astrLines(0))
         ' A row without a PLU is reported, with the error text, and not stored.
         Assert.Contains(",,,,", astrLines(1))
