@@ -10,14 +10,13 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 data=$(mktemp -d)
 db=$("$top/stubs/SqlServer/run.sh" "$data" 14331 "$data/sqlserver.log")
 trap 'kill "$db" 2>/dev/null || true; rm -rf "$data"' EXIT
-# The status log folder of Sync_Products_Dataset, made as start.sh makes it, under the tests'
-# working directory (the runner's: the test assembly's folder).
+# The service's fixed Windows folders, made as start.sh makes them, under the tests' working
+# directory (the runner's: the test assembly's folder).
 tests="$top/tests/PCSWebService.Tests/bin/Debug/net48"
-mkdir -p "$tests/c:/Web Service Log"
+mkdir -p "$tests/c:/program files/valtatia pty ltd/plant control system" "$tests/c:/Web Service Log"
 ln -sfnT c: "$tests/C:"
 out=$(mktemp)
 status=0
-cd "$data"
 mono "$runner" "$top/tests/PCSWebService.Tests/bin/Debug/net48/PCSWebService.Tests.dll" -noshadow "$@" | tee "$out" || status=$?
 summary=$(grep -E 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$out" | tail -n 1)
 rm -f "$out"

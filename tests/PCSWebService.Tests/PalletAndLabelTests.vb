@@ -74,9 +74,8 @@ Public Class PalletAndLabelTests
     <Fact>
     Public Sub SMSPrintCustomerOrderDetailsWritesTheLabelDataAndPrints()
         ' The service writes the label data to its fixed Windows path, which Mono (MONO_IOMAP)
-        ' takes as a path under the current directory.
+        ' takes as a path under the current directory, where test.sh makes its folder.
         Dim strFolder As String = Path.Combine(Environment.CurrentDirectory, "c:", "program files", "valtatia pty ltd", "plant control system")
-        Directory.CreateDirectory(strFolder)
         Dim lngState As Long = CLng(RunSql("INSERT INTO State (StateName) VALUES ('QLD'); SELECT SCOPE_IDENTITY()", True))
         Dim lngSuburb As Long = CLng(RunSql("INSERT INTO Suburb (SuburbName, SuburbPostcode) VALUES ('Toowoomba', '4350'); SELECT SCOPE_IDENTITY()", True))
         Dim lngCompany As Long = CLng(RunSql("INSERT INTO Company (CompanyName, CompanyAddress, StateID, SuburbID) VALUES ('Downs Butchery', '1 Main St', " & lngState & ", " & lngSuburb & "); SELECT SCOPE_IDENTITY()", True))
