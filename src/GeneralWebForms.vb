@@ -30,8 +30,9 @@ Module mdlGeneralBartender
             ' Run does not wait for the process by default, so this returns before printing
             ' finishes. The window starts minimized without taking focus.
             dblResult = objShell.Run(strFullCommand, vbMinimizedNoFocus)
+            SendCommandsToBartender = True
         Catch ex As Exception
-            ' Errors are logged, not rethrown, so callers never see a failure here.
+            ' Errors are logged, not rethrown; callers see a failure as False.
             Log.LogError("SendCommandsToBartender", ex)
         End Try
     End Function
@@ -80,7 +81,7 @@ Module mdlGeneralBartender
             If strPromptName IsNot Nothing AndAlso strPromptName.IndexOfAny(New Char() {""""c, " "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
                 Throw New ArgumentException("The prompt name contains characters that are not allowed.", "strPromptName")
             End If
-            Call SendCommandsToBartender("/F=" & QuoteBartenderArgument(strFileName) & " /P /S /MAX /C=" & intQty & " /?" & strPromptName & "=" & QuoteBartenderArgument(strPromptValue))
+            BarTenderPrintLabelWithQueryPrompt = SendCommandsToBartender("/F=" & QuoteBartenderArgument(strFileName) & " /P /S /MAX /C=" & intQty & " /?" & strPromptName & "=" & QuoteBartenderArgument(strPromptValue))
         Catch ex As Exception
             Log.LogError("BarTenderPrintLabelWithQueryPrompt", ex)
         End Try
@@ -135,8 +136,11 @@ Public Class DAHandler
         conn.Open()
         ' DeriveParameters needs an open connection. Afterwards the adapter opens and closes the
         ' connection itself.
-        SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
-        conn.Close()
+        Try
+            SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
+        Finally
+            conn.Close()
+        End Try
 
         Dim pr As SqlClient.SqlParameter
         For Each pr In cmd.Parameters
@@ -155,8 +159,11 @@ Public Class DAHandler
 
         Dim cb As New SqlClient.SqlCommandBuilder
         conn.Open()
-        SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
-        conn.Close()
+        Try
+            SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
+        Finally
+            conn.Close()
+        End Try
 
         Dim pr As SqlClient.SqlParameter
         For Each pr In cmd.Parameters
@@ -174,8 +181,11 @@ Public Class DAHandler
 
         Dim cb As New SqlClient.SqlCommandBuilder
         conn.Open()
-        SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
-        conn.Close()
+        Try
+            SqlClient.SqlCommandBuilder.DeriveParameters(cmd)
+        Finally
+            conn.Close()
+        End Try
 
         Dim pr As SqlClient.SqlParameter
         For Each pr In cmd.Parameters

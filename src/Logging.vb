@@ -4,6 +4,7 @@ Imports System.Web
 
 Public Class Logging
     Private Shared ms_fllFileLog As FileLogListener
+    Private Shared ReadOnly ms_objLock As New Object
 
     Public Shared Sub LogException(ex As Exception, <CallerMemberName> Optional strCallerName As String = Nothing)
         SetUpLogging()
@@ -47,9 +48,12 @@ Public Class Logging
     ''' attached, and the check repeats on every call.
     ''' </summary>
     Private Shared Sub SetUpLogging()
-        If ms_fllFileLog Is Nothing AndAlso Not String.IsNullOrEmpty(My.Settings.LogPath) Then
-            ms_fllFileLog = New FileLogListener(LogLevel.All, My.Settings.LogPath, "Log")
-            Log.AddListener(ms_fllFileLog)
-        End If
+        ' One request at a time checks and attaches, so two first calls attach one listener.
+        SyncLock ms_objLock
+            If ms_fllFileLog Is Nothing AndAlso Not String.IsNullOrEmpty(My.Settings.LogPath) Then
+                ms_fllFileLog = New FileLogListener(LogLevel.All, My.Settings.LogPath, "Log")
+                Log.AddListener(ms_fllFileLog)
+            End If
+        End SyncLock
     End Sub
 End Class

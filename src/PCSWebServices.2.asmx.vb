@@ -67,15 +67,20 @@ Partial Public Class PCSWebServices
                 Using sqlcmgBSMS As New SqlCommand(strSQL, sqlBSMS)
                     Using drdBSMS As SqlDataReader = sqlcmgBSMS.ExecuteReader
                         While drdBSMS.Read()
-                            If dctEANs.ContainsKey(drdBSMS(0)) = True Then
-                                dctEANs(drdBSMS(0)) = drdBSMS(2)
-                            Else
-                                dctEANs.Add(drdBSMS(0), drdBSMS(2))
+                            ' A product without an EAN or a PLU is not listed under it.
+                            If drdBSMS.IsDBNull(0) = False Then
+                                If dctEANs.ContainsKey(drdBSMS(0)) = True Then
+                                    dctEANs(drdBSMS(0)) = drdBSMS(2)
+                                Else
+                                    dctEANs.Add(drdBSMS(0), drdBSMS(2))
+                                End If
                             End If
-                            If dctPLUs.ContainsKey(drdBSMS(1)) = True Then
-                                dctPLUs(drdBSMS(1)) = drdBSMS(2)
-                            Else
-                                dctPLUs.Add(drdBSMS(1), drdBSMS(2))
+                            If drdBSMS.IsDBNull(1) = False Then
+                                If dctPLUs.ContainsKey(drdBSMS(1)) = True Then
+                                    dctPLUs(drdBSMS(1)) = drdBSMS(2)
+                                Else
+                                    dctPLUs.Add(drdBSMS(1), drdBSMS(2))
+                                End If
                             End If
                         End While
                         drdBSMS.Close()
@@ -285,11 +290,8 @@ Partial Public Class PCSWebServices
         LogAccess("InsertNewPallet")
         Try
             InsertNewPallet = 0
-            Dim strSQL As String = "INSERT INTO PALLET (fldPalletDateTime, fldPalletProductCode, fldPalletQuantity, fldPalletWeight, fldPalletState, fldOperatorCode) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102),@ProductCode," & sngQuantity & "," & sngWeight & ",0," & intOperatorCode & ")"
-            SqlHelper.ExecuteNonQuery(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@ProductCode", If(strProductCode, String.Empty)))
-
-            strSQL = "SELECT MAX(fldPalletID) AS MaxPalletID FROM PALLET"
-            Dim dssPallets As DataSet = ReturnSQLDatabaseTableDataset(strSQL)
+            Dim strSQL As String = "INSERT INTO PALLET (fldPalletDateTime, fldPalletProductCode, fldPalletQuantity, fldPalletWeight, fldPalletState, fldOperatorCode) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102),@ProductCode," & sngQuantity & "," & sngWeight & ",0," & intOperatorCode & "); SELECT SCOPE_IDENTITY() AS MaxPalletID"
+            Dim dssPallets As DataSet = SqlHelper.ExecuteDataset(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@ProductCode", If(strProductCode, String.Empty)))
             If dssPallets.Tables(0).Rows.Count > 0 And IsDBNull(dssPallets.Tables(0).Rows(0).Item(0)) = False Then
                 Return dssPallets.Tables(0).Rows(0).Item(0)
             End If
@@ -303,7 +305,7 @@ Partial Public Class PCSWebServices
         LogAccess("PrintPalletLabel")
         Try
             htAppConfig = GetApplicationConfigHashTable()
-            BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultPalletLabel"), htAppConfig("DefaultPalletLabelQTY"), htAppConfig("DefaultPalletLabelParameterName"), lngPalletID.ToString)
+            PrintPalletLabel = BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultPalletLabel"), htAppConfig("DefaultPalletLabelQTY"), htAppConfig("DefaultPalletLabelParameterName"), lngPalletID.ToString)
         Catch ex As Exception
             LogException(ex, "PrintPalletLabel")
         End Try
@@ -314,7 +316,7 @@ Partial Public Class PCSWebServices
         LogAccess("PrintBatchLabel")
         Try
             htAppConfig = GetApplicationConfigHashTable()
-            BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultBatchLabel"), htAppConfig("DefaultBatchLabelQTY"), htAppConfig("DefaultBatchLabelParameterName"), lngBatchID.ToString)
+            PrintBatchLabel = BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultBatchLabel"), htAppConfig("DefaultBatchLabelQTY"), htAppConfig("DefaultBatchLabelParameterName"), lngBatchID.ToString)
         Catch ex As Exception
             LogException(ex, "PrintBatchLabel")
         End Try
@@ -325,7 +327,7 @@ Partial Public Class PCSWebServices
         LogAccess("PrintCustomerLabel")
         Try
             htAppConfig = GetApplicationConfigHashTable()
-            BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultCustomerLabel"), htAppConfig("DefaultCustomerLabelQTY"), htAppConfig("DefaultCustomerLabelParameterName"), lngCustomerID.ToString)
+            PrintCustomerLabel = BarTenderPrintLabelWithQueryPrompt(htAppConfig("DefaultCustomerLabel"), htAppConfig("DefaultCustomerLabelQTY"), htAppConfig("DefaultCustomerLabelParameterName"), lngCustomerID.ToString)
         Catch ex As Exception
             LogException(ex, "PrintCustomerLabel")
         End Try

@@ -143,7 +143,7 @@ Partial Public Class PCSWebServices
         Try
 
             Dim LabelPos As String = GetConfigKeyValue("LabelCustomer")
-            LabelPos = "c:\program files\valtatia pty ltd\plant control system\LabelCustomer.btw"
+            If String.IsNullOrEmpty(LabelPos) Then LabelPos = "c:\program files\valtatia pty ltd\plant control system\LabelCustomer.btw"
             SaveCustomerLabelData(lngOrderID, intQTYPrint)
             SendCommandsToBartender("/F=" & Chr(34) & LabelPos & Chr(34) & " /P")
 
@@ -181,6 +181,8 @@ Partial Public Class PCSWebServices
 
         Catch ex As Exception
             LogException(ex, "SaveCustomerLabelData")
+            ' No labels are printed from an earlier order's data.
+            Throw
         End Try
     End Sub
 
@@ -352,6 +354,8 @@ Partial Public Class PCSWebServices
             adpt.Fill(ds, strTable)
         Catch ex As Exception
             LogException(ex, "AddTableToDataset")
+            ' The download agent gets no data set rather than one that lacks this table.
+            Throw
         Finally
             conn.Close()
         End Try

@@ -13,6 +13,8 @@ Partial Public Class PCSWebServices
         Logging.LogAccess("UploadNewMobileOrders")
 
         Try
+            ' True when every order was stored whole.
+            UploadNewMobileOrders = True
             Dim strSQL As String
             Dim orderRow As DataRow
             Dim orderDetailsRow As DataRow
@@ -87,16 +89,21 @@ Partial Public Class PCSWebServices
                         Catch ex As Exception
                             'log error
                             Logging.LogException(ex, "UploadNewMobileOrders")
+                            Throw
                         End Try
                     Next
                 Catch ex As Exception
                     'log error
                     Logging.LogException(ex, "UploadNewMobileOrders")
+                    ' An order whose lines were not all stored is removed, and the upload reports it.
+                    UploadNewMobileOrders = False
+                    If lngOrderID <> 0 Then SqlHelper.ExecuteNonQuery(My.Settings.ConnectionStringSMS, CommandType.Text, "DELETE FROM OrdersDetails WHERE OrderID = @OrderID; DELETE FROM Orders WHERE OrderID = @OrderID", New SqlParameter("@OrderID", lngOrderID))
                 End Try
             Next
         Catch ex As Exception
             'log error
             Logging.LogException(ex, "UploadNewMobileOrders")
+            UploadNewMobileOrders = False
         End Try
     End Function
 
@@ -218,10 +225,13 @@ Partial Public Class PCSWebServices
         Dim intOrderDetailsCount As Integer
 
         Try
+            ' New lines are numbered on from the order's last line.
+            intOrderDetailsCount = GetFieldFromTableSMS("MAX(OrderDetailsID)", "OrdersDetails", "(OrderID = " & lngOrderID & ")")
             For Each row In ds.Tables(0).Rows
                 Try
                     If lngOrderID = 0 Then Exit For
                     If Not CheckSMSProductOnOrder(lngOrderID, GetProductIDByEANCodeFromSMS(row("ProductBarcode"))) Then
+                        intOrderDetailsCount = intOrderDetailsCount + 1
                         strSQL = "INSERT INTO [dbo].[OrdersDetails] ([OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemWeight], [ProductPick], [PriceChangeReason], [OrderItemWeightBased], [InPickingList], [OrderItemNote], [OrderItemQuantity], [OrderDetailsID], [OrderItemPickInfo]) " & _
                     "VALUES(" & lngOrderID & ", " & GetProductIDByEANCodeFromSMS(row("ProductBarcode")) & ", @ProductType, 0, @Quantity, @Weight, 1, " & _
                     "'', " & _
@@ -261,6 +271,7 @@ Partial Public Class PCSWebServices
             For Each row In ds.Tables(0).Rows
                 Try
                     If lngOrderID = 0 Then Exit For
+                    intOrderDetailsCount = intOrderDetailsCount + 1
                     strSQL = "INSERT INTO [OrdersDetails] ([OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemWeight], [ProductPick], [PriceChangeReason], [OrderItemWeightBased], [InPickingList], [OrderItemNote], [OrderItemQuantity], [OrderDetailsID], [OrderItemPickInfo]) " & _
                     "VALUES(" & lngOrderID & ", " & GetProductIDByEANCodeFromSMS(row("ProductBarcode")) & ", @ProductType, 0, @Quantity, @Weight, 1, " & _
                     "'', " & _

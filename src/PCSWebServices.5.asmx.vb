@@ -78,7 +78,7 @@ Partial Public Class PCSWebServices
                 SqlHelper.ExecuteNonQuery(My.Settings.ConnectionString,
                                           CommandType.Text,
                                           sqlStr,
-                                          New SqlParameter("@RFID", upRFID.Replace(" ", "")),
+                                          New SqlParameter("@RFID", If(upRFID, "").Replace(" ", "")),
                                           New SqlParameter("@Sex", If(upSex, "")),
                                           New SqlParameter("@EarTag", If(upEarTag, "")),
                                           New SqlParameter("@Note", If(upNote, "")),
@@ -118,8 +118,8 @@ Partial Public Class PCSWebServices
                 While .Read()
                     ' Only the first matching row is used. The query has no ORDER BY, so which row
                     ' comes first among duplicates is not fixed.
-                    arrExceptionCodes(0) = CStr(sqlReader(0))
-                    arrExceptionCodes(1) = CStr(sqlReader(1))
+                    arrExceptionCodes(0) = Convert.ToString(sqlReader(0))
+                    arrExceptionCodes(1) = Convert.ToString(sqlReader(1))
                     ' Returning inside the Try still runs the Finally, so the reader and
                     ' connection are closed before the caller sees the codes.
                     Return arrExceptionCodes
@@ -129,8 +129,8 @@ Partial Public Class PCSWebServices
             Logging.LogException(ex, "ExtractExceptionCodes")
         Finally
             ' The reader and command are closed here on both the success path and the error path.
-            sqlReader.Close()
-            sqlCommand.Dispose()
+            If sqlReader IsNot Nothing Then sqlReader.Close()
+            If sqlCommand IsNot Nothing Then sqlCommand.Dispose()
             cnTemp.Close()
         End Try
 
@@ -160,8 +160,8 @@ Partial Public Class PCSWebServices
             sqlReader = sqlCommand.ExecuteReader()
             With sqlReader
                 While .Read()
-                    arrActionInstruction(0) = CStr(sqlReader(0))
-                    arrActionInstruction(1) = CStr(sqlReader(1))
+                    arrActionInstruction(0) = Convert.ToString(sqlReader(0))
+                    arrActionInstruction(1) = Convert.ToString(sqlReader(1))
                     Return arrActionInstruction
                 End While
             End With
@@ -177,8 +177,8 @@ Partial Public Class PCSWebServices
             ' knocking-box row is written for that animal.
             Logging.LogException(ex, "ExtractActionAndInstruction")
         Finally
-            sqlReader.Close()
-            sqlCommand.Dispose()
+            If sqlReader IsNot Nothing Then sqlReader.Close()
+            If sqlCommand IsNot Nothing Then sqlCommand.Dispose()
             cnTemp.Close()
         End Try
     End Function
@@ -249,9 +249,11 @@ Partial Public Class PCSWebServices
 
                 strRXDDataCartonScale = ""
 
-                strRXDDataCartonScale = objRS232CartonScale.Read(strStartPacketTrigger, strEndPacketTrigger, intTimeout)
-
-                CloseSerialPorts("Carton")
+                Try
+                    strRXDDataCartonScale = objRS232CartonScale.Read(strStartPacketTrigger, strEndPacketTrigger, intTimeout)
+                Finally
+                    CloseSerialPorts("Carton")
+                End Try
 
                 ' An empty read counts as a failed attempt. After five empty reads, parsing goes
                 ' ahead on an empty packet.

@@ -136,8 +136,8 @@ Partial Public Class PCSWebServices
 
             strWeightTemp = Trim(strPacket)
 
-            ' Keeps only word characters, '.', '@' and '-'. The loop below then keeps only digits
-            ' and '.', so "+   9,537.0 kg" becomes "9537.0".
+            ' Keeps only word characters, '.', '@' and '-'. The loop below then keeps only digits,
+            ' '.' and '-', so "+   9,537.0 kg" becomes "9537.0" and "-   2.5 kg" becomes "-2.5".
             Dim testName As String = System.Text.RegularExpressions.Regex.Replace(strWeightTemp, "[^\w\.@-]", "")
 
             Dim testName_Trim As String = testName.Trim()
@@ -149,12 +149,13 @@ Partial Public Class PCSWebServices
 
                     lblWeight = lblWeight + Mid(testName_Trim, i, 1)
 
-                ElseIf (Mid(testName_Trim, i, 1) = ".") Then
+                ElseIf (Mid(testName_Trim, i, 1) = ".") Or (Mid(testName_Trim, i, 1) = "-") Then
                     lblWeight = lblWeight + Mid(testName_Trim, i, 1)
                 End If
             Next
 
             strWeight = lblWeight
+            lblWeight = ""
 
             ' Text with more than one '.' is not numeric and is read as 0.
             If IsNumeric(strWeight) Then
@@ -169,7 +170,7 @@ Partial Public Class PCSWebServices
 
             If (fWeight - decTareValue) >= 0 Then
                 ' When BoningRoomScaleMaxWeight is set, the formatted label is built only for
-                ' weights at or below it.
+                ' weights at or below it; a heavier or negative weight gives "".
                 If htAppConfig("BoningRoomScaleMaxWeight") <> "" Then
 
                     If fWeight <= CSng(htAppConfig("BoningRoomScaleMaxWeight")) Then
@@ -419,7 +420,7 @@ Partial Public Class PCSWebServices
                         ' character of t. Without this the same rejected frame would be tested
                         ' again.
                         i = InStr(Mid(t, 2), Chr(2))
-                        t = Mid(t, i + 1)
+                        t = If(i = 0, "", Mid(t, i + 1))
                         i = InStr(t, Chr(2))
                         If Len(t) = 0 Then
                             Exit While
@@ -521,7 +522,7 @@ Partial Public Class PCSWebServices
                         Exit While
                     Else
                         i = InStr(Mid(t, 2), Chr(2))
-                        t = Mid(t, i + 1)
+                        t = If(i = 0, "", Mid(t, i + 1))
                         i = InStr(t, Chr(2))
                         If Len(t) = 0 Then
                             Exit While
@@ -573,7 +574,7 @@ Partial Public Class PCSWebServices
                         Exit While
                     Else
                         i = InStr(Mid(t, 2), Chr(2))
-                        t = Mid(t, i + 1)
+                        t = If(i = 0, "", Mid(t, i + 1))
                         i = InStr(t, Chr(2))
                         If Len(t) = 0 Then
                             Exit While
@@ -862,6 +863,7 @@ Partial Public Class PCSWebServices
 
         Catch ex As Exception
             Logging.LogException(ex, "ProductGroup_Insert")
+            Throw
         End Try
     End Function
 

@@ -40,8 +40,8 @@ Partial Public Class PCSWebServices
                 If Result = "" Then
                     Result = tmpResult
                 Else
-                    ' The result holds one status line per row, in row order, joined by tabs. If
-                    ' an exception escapes the loop, the lines gathered so far are still returned.
+                    ' The result holds one status line per row, in row order, joined by tabs. An
+                    ' exception that escapes the loop reaches the caller.
                     Result = Result & vbTab & tmpResult
 
                 End If
@@ -49,6 +49,7 @@ Partial Public Class PCSWebServices
 
         Catch ex As Exception
             LogException(ex, "Sync_Products_Dataset")
+            Throw
         Finally
             connection.Close()
             connection.Dispose()
@@ -90,6 +91,7 @@ Partial Public Class PCSWebServices
 
         Catch ex As Exception
             LogException(ex, "Sync_Products_DataTable")
+            Throw
         Finally
             connection.Close()
             connection.Dispose()
@@ -106,7 +108,7 @@ Partial Public Class PCSWebServices
     ''' Get Product Group ID By product Group Name. If Group Name is not found, insert into DB and return new Product Group Code
     ''' </summary>
     ''' <param name="strProductGroupDescription">Product Group Name</param>
-    ''' <returns>Product Group ID of the found or newly inserted Product Group; -1 if the lookup fails</returns>
+    ''' <returns>Product Group ID of the found or newly inserted Product Group; a failed lookup or insert throws</returns>
     Private Function GetProductGroupID(ByVal SQLConnection As SqlConnection, ByVal strProductGroupDescription As String) As Long
         Dim strSQL As String
         Dim ProductGroupID As Long = -1
@@ -128,9 +130,8 @@ Partial Public Class PCSWebServices
             End If
         Catch ex As Exception
             LogException(ex, "GetProductGroupID")
-            ' On failure the value reached so far is returned, which is -1 if the error came
-            ' before any row was read.
-            Return ProductGroupID
+            ' The row then fails rather than being stored with no valid group.
+            Throw
         End Try
         Return ProductGroupID
 
@@ -150,6 +151,7 @@ Partial Public Class PCSWebServices
         Catch ex As Exception
             LogException(ex, "Cypher_Insert")
             Dim tmpErr As Integer = Err.Number
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -171,14 +173,14 @@ Partial Public Class PCSWebServices
             ' without MARS.
             dtSQLData.Close()
             If tmpCyhperType = "***" Then
-                ' Cypher_Insert logs and swallows its own errors, so the caller gets the input
-                ' value whether or not the insert succeeded.
+                ' A failed insert throws, so no product is stored with a cypher type that does
+                ' not exist.
                 Cypher_Insert(SQLConnection, strCyhperType)
 
             End If
         Catch ex As Exception
             LogException(ex, "GetCyhperType")
-            Return strCyhperType
+            Throw
         End Try
         ' Always returns the value passed in, never the stored spelling, even when LIKE matched a
         ' row that differs from it.
@@ -208,16 +210,16 @@ Partial Public Class PCSWebServices
             ' the code to -32768..32767, and a larger value throws.
             Return CShort(SqlHelper.ExecuteScalar(scConnection, CommandType.Text, strSQL))
         Catch ex As Exception
-            ' After a logged failure the function ends without a Return, so it yields 0, the
-            ' default for Short.
+            ' A logged failure is thrown on, so no product is stored with species code 0.
             LogException(ex, "Specie_Insert")
+            Throw
         End Try
     End Function
     ''' <summary>
     ''' Get Specie Code By Specie Description. If Specie Description is not found, insert into DB and return new Specie Code
     ''' </summary>
     ''' <param name="strSpecieDescription">Specie Description</param>
-    ''' <returns>Specie Code of the found or newly inserted Specie; -1 if the lookup fails</returns>
+    ''' <returns>Specie Code of the found or newly inserted Specie; a failed lookup or insert throws</returns>
     Private Function GetSpecieCode(ByVal SQLConnection As SqlConnection, ByVal strSpecieDescription As String) As Long
         Dim strSQL As String
         Dim tmpSpecieID As Long = -1
@@ -230,13 +232,12 @@ Partial Public Class PCSWebServices
             ' Closed before Specie_Insert issues its own commands on the same connection.
             dtSQLData.Close()
             If tmpSpecieID = -1 Then
-                ' New species are always created active. If the insert fails, this becomes 0
-                ' rather than -1.
+                ' New species are always created active.
                 tmpSpecieID = Specie_Insert(SQLConnection, strSpecieDescription, True)
             End If
         Catch ex As Exception
             LogException(ex, "GetSpecieCode")
-            Return tmpSpecieID
+            Throw
         End Try
         ' Callers narrow this to Short, so only codes within the Int16 range can be stored on a
         ' product.
@@ -391,8 +392,7 @@ Partial Public Class PCSWebServices
             ' existing products keep their stored values.
             spIProductLocationID = 0
             spIProductAreaID = 0
-            ' Null group descriptions are also mapped to "N/A". A failed lookup gives -1, which is
-            ' then stored as the group ID.
+            ' Null group descriptions are also mapped to "N/A". A failed lookup fails the row.
             spIProductGroupID = If(drData("ProductGroupDescription") Is DBNull.Value, CInt(GetProductGroupID(SQLConnection, "N/A")), CInt(GetProductGroupID(SQLConnection, CType(drData("ProductGroupDescription"), String))))
             ' The value returned is the input itself, so a DBNull CyhperType fails the conversion
             ' to String and the row errors.
@@ -401,8 +401,9 @@ Partial Public Class PCSWebServices
             ' line.
             spISpecieCode = If(drData("SpecieDescription") Is DBNull.Value, CShort(GetSpecieCode(SQLConnection, "N/A")), CShort(GetSpecieCode(SQLConnection, CType(drData("SpecieDescription"), String))))
 
-            ' Text values go in as parameters. Numbers, IDs and flags are written directly into
-            ' the command text.
+            ' Text values and the decimal prices, weight and cost go in as parameters, so no
+            ' culture's decimal separator reaches the command text. IDs and flags are written
+            ' directly into the command text.
             Dim sqlParameters As SqlParameter() = { _
                 New SqlParameter("@ProductPLUCode", strProductPLU), _
                 New SqlParameter("@ProductDescription", strProductDescription), _
@@ -417,7 +418,40 @@ Partial Public Class PCSWebServices
                 New SqlParameter("@ProductCustomText4", spIProductCustomText4), _
                 New SqlParameter("@ProductCustomText3", spIProductCustomText3), _
                 New SqlParameter("@ProductReplacementCode2", spIProductReplacementCode2), _
-                New SqlParameter("@ProductReplacementCode1", spIProductReplacementCode1)}
+                New SqlParameter("@ProductReplacementCode1", spIProductReplacementCode1), _
+                New SqlParameter("@ProductPrice", curProductPrice), _
+                New SqlParameter("@PriceLvl1", curPriceLvl1), _
+                New SqlParameter("@PriceLvl2", curPriceLvl2), _
+                New SqlParameter("@PriceLvl3", curPriceLvl3), _
+                New SqlParameter("@PriceLvl4", curPriceLvl4), _
+                New SqlParameter("@PriceLvl5", curPriceLvl5), _
+                New SqlParameter("@PriceLvl6", curPriceLvl6), _
+                New SqlParameter("@PriceLvl7", curPriceLvl7), _
+                New SqlParameter("@PriceLvl8", curPriceLvl8), _
+                New SqlParameter("@PriceLvl9", curPriceLvl9), _
+                New SqlParameter("@PriceLvl10", curPriceLvl10), _
+                New SqlParameter("@PriceLvl11", curPriceLvl11), _
+                New SqlParameter("@PriceLvl12", curPriceLvl12), _
+                New SqlParameter("@PriceLvl13", curPriceLvl13), _
+                New SqlParameter("@PriceLvl14", curPriceLvl14), _
+                New SqlParameter("@PriceLvl15", curPriceLvl15), _
+                New SqlParameter("@PriceLvl16", curPriceLvl16), _
+                New SqlParameter("@PriceLvl17", curPriceLvl17), _
+                New SqlParameter("@PriceLvl18", curPriceLvl18), _
+                New SqlParameter("@PriceLvl19", curPriceLvl19), _
+                New SqlParameter("@PriceLvl20", curPriceLvl20), _
+                New SqlParameter("@ProductWeight", spIProductWeight), _
+                New SqlParameter("@ProductCost", spIProductCost), _
+                New SqlParameter("@PriceLvl21", spIPriceLvl21), _
+                New SqlParameter("@PriceLvl22", spIPriceLvl22), _
+                New SqlParameter("@PriceLvl23", spIPriceLvl23), _
+                New SqlParameter("@PriceLvl24", spIPriceLvl24), _
+                New SqlParameter("@PriceLvl25", spIPriceLvl25), _
+                New SqlParameter("@PriceLvl26", spIPriceLvl26), _
+                New SqlParameter("@PriceLvl27", spIPriceLvl27), _
+                New SqlParameter("@PriceLvl28", spIPriceLvl28), _
+                New SqlParameter("@PriceLvl29", spIPriceLvl29), _
+                New SqlParameter("@PriceLvl30", spIPriceLvl30)}
 
             ' -1 means the PLU code was not found, so a new product row is inserted. Any other ID
             ' updates that row.
@@ -435,29 +469,29 @@ Partial Public Class PCSWebServices
                     "PriceLvl25, PriceLvl24, PriceLvl23, PriceLvl22, PriceLvl21, ProductCustomText5, ProductCustomText4, ProductCustomText3, " & _
                     "ProductReplacementCode2, ProductReplacementCode1) VALUES " & _
                     "(@ProductPLUCode, " & intProductTypeID & ", @ProductDescription, " & _
-                    intProductPackagingID & ", " & curProductPrice & ", " & _
-                    curPriceLvl1 & ", " & curPriceLvl2 & ", " & curPriceLvl3 & ", " & _
-                    curPriceLvl4 & ", " & curPriceLvl5 & ", " & curPriceLvl6 & ", " & _
-                    curPriceLvl7 & ", " & curPriceLvl8 & ", " & curPriceLvl9 & ", " & _
-                    curPriceLvl10 & ", " & curPriceLvl11 & ", " & curPriceLvl12 & ", " & _
-                    curPriceLvl13 & ", " & curPriceLvl14 & ", " & curPriceLvl15 & ", " & _
-                    curPriceLvl16 & ", " & curPriceLvl17 & ", " & curPriceLvl18 & ", " & _
-                    curPriceLvl19 & ", " & curPriceLvl20 & ", " & _
+                    intProductPackagingID & ", @ProductPrice, " & _
+                    "@PriceLvl1, @PriceLvl2, @PriceLvl3, " & _
+                    "@PriceLvl4, @PriceLvl5, @PriceLvl6, " & _
+                    "@PriceLvl7, @PriceLvl8, @PriceLvl9, " & _
+                    "@PriceLvl10, @PriceLvl11, @PriceLvl12, " & _
+                    "@PriceLvl13, @PriceLvl14, @PriceLvl15, " & _
+                    "@PriceLvl16, @PriceLvl17, @PriceLvl18, " & _
+                    "@PriceLvl19, @PriceLvl20, " & _
                     Math.Abs(CInt(blnProductInactive)) & ", " & Math.Abs(CInt(blnProductWeightBased)) & ", " & lngProductEANBarcode & ", " & _
                     spICompanyTypeID & ", @CyhperType, @ProductAccountingCode, " & Math.Abs(CInt(chkProductTax)) & ", " & spIProductLocationID & ", " & _
-                    spIProductWeight & ", @ProductTypeOrder, " & spIProductAreaID & ", " & spISpecieCode & ", " & spIProductGroupID & ", " & _
-                    spIProductCost & ", @ProductCustomText2, @ProductCustomText1, " & _
+                    "@ProductWeight, @ProductTypeOrder, " & spIProductAreaID & ", " & spISpecieCode & ", " & spIProductGroupID & ", " & _
+                    "@ProductCost, @ProductCustomText2, @ProductCustomText1, " & _
                     "@ProductCustomerCode, " & Math.Abs(CInt(chkProductOrderWarn)) & ", @ProductBrandName, " & _
-                    spIPriceLvl30 & ", " & _
-                    spIPriceLvl29 & ", " & _
-                    spIPriceLvl28 & ", " & _
-                    spIPriceLvl27 & ", " & _
-                    spIPriceLvl26 & ", " & _
-                    spIPriceLvl25 & ", " & _
-                    spIPriceLvl24 & ", " & _
-                    spIPriceLvl23 & ", " & _
-                    spIPriceLvl22 & ", " & _
-                    spIPriceLvl21 & ", " & _
+                    "@PriceLvl30, " & _
+                    "@PriceLvl29, " & _
+                    "@PriceLvl28, " & _
+                    "@PriceLvl27, " & _
+                    "@PriceLvl26, " & _
+                    "@PriceLvl25, " & _
+                    "@PriceLvl24, " & _
+                    "@PriceLvl23, " & _
+                    "@PriceLvl22, " & _
+                    "@PriceLvl21, " & _
                     "@ProductCustomText5, " & _
                     "@ProductCustomText4, " & _
                     "@ProductCustomText3, " & _
@@ -474,52 +508,52 @@ Partial Public Class PCSWebServices
                     "ProductTypeID = " & intProductTypeID & ", " & _
                     "ProductDescription = @ProductDescription, " & _
                     "ProductPackagingID = " & intProductPackagingID & ", " & _
-                    "ProductPrice = " & curProductPrice & ", " & _
-                    "PriceLvl1 = " & curPriceLvl1 & ", " & _
-                    "PriceLvl2 = " & curPriceLvl2 & ", " & _
-                    "PriceLvl3 = " & curPriceLvl3 & ", " & _
-                    "PriceLvl4 = " & curPriceLvl4 & ", " & _
-                    "PriceLvl5 = " & curPriceLvl5 & ", " & _
-                    "PriceLvl6 = " & curPriceLvl6 & ", " & _
-                    "PriceLvl7 = " & curPriceLvl7 & ", " & _
-                    "PriceLvl8 = " & curPriceLvl8 & ", " & _
-                    "PriceLvl9 = " & curPriceLvl9 & ", " & _
-                    "PriceLvl10 = " & curPriceLvl10 & ", " & _
-                    "PriceLvl11 = " & curPriceLvl11 & ", " & _
-                    "PriceLvl12 = " & curPriceLvl12 & ", " & _
-                    "PriceLvl13 = " & curPriceLvl13 & ", " & _
-                    "PriceLvl14 = " & curPriceLvl14 & ", " & _
-                    "PriceLvl15 = " & curPriceLvl15 & ", " & _
-                    "PriceLvl16 = " & curPriceLvl16 & ", " & _
-                    "PriceLvl17 = " & curPriceLvl17 & ", " & _
-                    "PriceLvl18 = " & curPriceLvl18 & ", " & _
-                    "PriceLvl19 = " & curPriceLvl19 & ", " & _
-                    "PriceLvl20 = " & curPriceLvl20 & ", " & _
+                    "ProductPrice = @ProductPrice, " & _
+                    "PriceLvl1 = @PriceLvl1, " & _
+                    "PriceLvl2 = @PriceLvl2, " & _
+                    "PriceLvl3 = @PriceLvl3, " & _
+                    "PriceLvl4 = @PriceLvl4, " & _
+                    "PriceLvl5 = @PriceLvl5, " & _
+                    "PriceLvl6 = @PriceLvl6, " & _
+                    "PriceLvl7 = @PriceLvl7, " & _
+                    "PriceLvl8 = @PriceLvl8, " & _
+                    "PriceLvl9 = @PriceLvl9, " & _
+                    "PriceLvl10 = @PriceLvl10, " & _
+                    "PriceLvl11 = @PriceLvl11, " & _
+                    "PriceLvl12 = @PriceLvl12, " & _
+                    "PriceLvl13 = @PriceLvl13, " & _
+                    "PriceLvl14 = @PriceLvl14, " & _
+                    "PriceLvl15 = @PriceLvl15, " & _
+                    "PriceLvl16 = @PriceLvl16, " & _
+                    "PriceLvl17 = @PriceLvl17, " & _
+                    "PriceLvl18 = @PriceLvl18, " & _
+                    "PriceLvl19 = @PriceLvl19, " & _
+                    "PriceLvl20 = @PriceLvl20, " & _
                     "ProductWeightBased = " & Math.Abs(CInt(blnProductWeightBased)) & ", " & _
                     "ProductEANBarcode = " & lngProductEANBarcode & ", " & _
                     "CyhperType = @CyhperType, " & _
                     "CompanyTypeID = " & spICompanyTypeID & ", " & _
                     "ProductAccountingCode = @ProductAccountingCode, " & _
                     "ProductTax = " & Math.Abs(CInt(chkProductTax)) & ", " & _
-                    "ProductWeight = " & spIProductWeight & ", " & _
+                    "ProductWeight = @ProductWeight, " & _
                     "ProductTypeOrder = @ProductTypeOrder, " & _
                     "SpecieCode = " & spISpecieCode & ", " & _
                     "ProductGroupID = " & spIProductGroupID & ", " & _
-                    "ProductCost = " & spIProductCost & ", " & _
+                    "ProductCost = @ProductCost, " & _
                     "ProductCustomText2 = @ProductCustomText2, " & _
                     "ProductCustomText1 = @ProductCustomText1, " & _
                     "ProductCustomerCode = @ProductCustomerCode, " & _
                     "ProductBrandName = @ProductBrandName, " & _
-                    "PriceLvl21 = " & spIPriceLvl21 & ", " & _
-                    "PriceLvl22 = " & spIPriceLvl22 & ", " & _
-                    "PriceLvl23 = " & spIPriceLvl23 & ", " & _
-                    "PriceLvl24 = " & spIPriceLvl24 & ", " & _
-                    "PriceLvl25 = " & spIPriceLvl25 & ", " & _
-                    "PriceLvl26 = " & spIPriceLvl26 & ", " & _
-                    "PriceLvl27 = " & spIPriceLvl27 & ", " & _
-                    "PriceLvl28 = " & spIPriceLvl28 & ", " & _
-                    "PriceLvl29 = " & spIPriceLvl29 & ", " & _
-                    "PriceLvl30 = " & spIPriceLvl30 & ", " & _
+                    "PriceLvl21 = @PriceLvl21, " & _
+                    "PriceLvl22 = @PriceLvl22, " & _
+                    "PriceLvl23 = @PriceLvl23, " & _
+                    "PriceLvl24 = @PriceLvl24, " & _
+                    "PriceLvl25 = @PriceLvl25, " & _
+                    "PriceLvl26 = @PriceLvl26, " & _
+                    "PriceLvl27 = @PriceLvl27, " & _
+                    "PriceLvl28 = @PriceLvl28, " & _
+                    "PriceLvl29 = @PriceLvl29, " & _
+                    "PriceLvl30 = @PriceLvl30, " & _
                     "ProductCustomText5 = @ProductCustomText5, " & _
                     "ProductCustomText4 = @ProductCustomText4, " & _
                     "ProductCustomText3 = @ProductCustomText3, " & _

@@ -183,16 +183,13 @@ Partial Public Class PCSWebServices
 
             ' The despatch date is the web server's local time sent as text, not the database
             ' server's clock.
-            strSQL = "INSERT INTO DELIVERY (fldDeliveryTruckRegNo, fldOperatorCode, fldCustomerID, fldDeliveryNote, fldDeliveryDespatchDate) VALUES(@TruckRego," & intOperatorCode & "," & lngCustomerID & ",@Note,CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102))"
+            strSQL = "INSERT INTO DELIVERY (fldDeliveryTruckRegNo, fldOperatorCode, fldCustomerID, fldDeliveryNote, fldDeliveryDespatchDate) VALUES(@TruckRego," & intOperatorCode & "," & lngCustomerID & ",@Note,CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102)); SELECT SCOPE_IDENTITY() AS MaxID"
             ' A parameter whose value is Nothing counts as not supplied in ADO.NET, so null text
             ' from the caller is sent as an empty string instead.
-            SqlHelper.ExecuteNonQuery(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@TruckRego", If(strTruckRego, "")), New SqlParameter("@Note", If(strNote, "")))
+            dsMaxID = SqlHelper.ExecuteDataset(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@TruckRego", If(strTruckRego, "")), New SqlParameter("@Note", If(strNote, "")))
 
-            strSQL = "SELECT MAX(fldDeliveryID) AS MaxID FROM DELIVERY"
-            dsMaxID = ReturnSQLDatabaseTableDataset(strSQL)
-
-            ' MAX over an empty table returns one row holding NULL, so this DBNull test keeps the
-            ' result at 0 rather than throwing.
+            ' SCOPE_IDENTITY gives the ID this batch inserted, not another caller's; the DBNull
+            ' test keeps the result at 0 rather than throwing.
             If dsMaxID.Tables(0).Rows.Count > 0 And IsDBNull(dsMaxID.Tables(0).Rows(0).Item(0)) = False Then
                 InsertNewDelivery = CLng(dsMaxID.Tables(0).Rows(0).Item(0))
             End If
@@ -209,13 +206,10 @@ Partial Public Class PCSWebServices
             Dim strSQL As String
             InsertNewGoodsReceived = 0
 
-            strSQL = "INSERT INTO GoodsReceived (fldGoodsReceivedDate, fldOperatorCode, fldGoodsReceivedNote, fldGoodsReceivedSupplierName, fldGoodsReceivedOrderNo) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102)," & intOperatorCode & ",@Note,@Supplier,@OrderNo)"
-            SqlHelper.ExecuteNonQuery(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@Note", If(strNote, "")), New SqlParameter("@Supplier", If(strSupplier, "")), New SqlParameter("@OrderNo", If(strOrderNo, "")))
+            strSQL = "INSERT INTO GoodsReceived (fldGoodsReceivedDate, fldOperatorCode, fldGoodsReceivedNote, fldGoodsReceivedSupplierName, fldGoodsReceivedOrderNo) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102)," & intOperatorCode & ",@Note,@Supplier,@OrderNo); SELECT SCOPE_IDENTITY() AS MaxID"
+            dsMaxID = SqlHelper.ExecuteDataset(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@Note", If(strNote, "")), New SqlParameter("@Supplier", If(strSupplier, "")), New SqlParameter("@OrderNo", If(strOrderNo, "")))
 
-            strSQL = "SELECT MAX(fldGoodsReceivedID) AS MaxID FROM GoodsReceived"
-            dsMaxID = ReturnSQLDatabaseTableDataset(strSQL)
-
-            ' 0 means either the table is empty or an exception was logged.
+            ' 0 means an exception was logged.
             If dsMaxID.Tables(0).Rows.Count > 0 And IsDBNull(dsMaxID.Tables(0).Rows(0).Item(0)) = False Then
                 InsertNewGoodsReceived = CLng(dsMaxID.Tables(0).Rows(0).Item(0))
             End If
@@ -232,13 +226,10 @@ Partial Public Class PCSWebServices
             Dim strSQL As String
             InsertNewGoodsDespatched = 0
 
-            strSQL = "INSERT INTO GoodsDespatched (fldGoodsDespatchedDate, fldOperatorCode, fldGoodsDespatchedNote, fldGoodsDespatchedCustomerName, fldGoodsDespatchedOrderNo) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102)," & intOperatorCode & ",@Note,@Customer,@OrderNo)"
-            SqlHelper.ExecuteNonQuery(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@Note", If(strNote, "")), New SqlParameter("@Customer", If(strCustomer, "")), New SqlParameter("@OrderNo", If(strOrderNo, "")))
+            strSQL = "INSERT INTO GoodsDespatched (fldGoodsDespatchedDate, fldOperatorCode, fldGoodsDespatchedNote, fldGoodsDespatchedCustomerName, fldGoodsDespatchedOrderNo) VALUES(CONVERT(DATETIME, '" & Format(Date.Now, "yyyy-MM-dd HH:mm:ss") & "', 102)," & intOperatorCode & ",@Note,@Customer,@OrderNo); SELECT SCOPE_IDENTITY() AS MaxID"
+            dsMaxID = SqlHelper.ExecuteDataset(My.Settings.ConnectionString, CommandType.Text, strSQL, New SqlParameter("@Note", If(strNote, "")), New SqlParameter("@Customer", If(strCustomer, "")), New SqlParameter("@OrderNo", If(strOrderNo, "")))
 
-            strSQL = "SELECT MAX(fldGoodsDespatchedID) AS MaxID FROM GoodsDespatched"
-            dsMaxID = ReturnSQLDatabaseTableDataset(strSQL)
-
-            ' 0 means either the table is empty or an exception was logged.
+            ' 0 means an exception was logged.
             If dsMaxID.Tables(0).Rows.Count > 0 And IsDBNull(dsMaxID.Tables(0).Rows(0).Item(0)) = False Then
                 InsertNewGoodsDespatched = CLng(dsMaxID.Tables(0).Rows(0).Item(0))
             End If
@@ -286,10 +277,13 @@ Partial Public Class PCSWebServices
                         Do While sqlReader.Read()
                             ' When several products share an EAN, the last row read wins, so that
                             ' EAN maps to whichever ProductID the reader returns last.
-                            If barcodeLookup.ContainsKey(sqlReader.Item(0)) Then
-                                barcodeLookup.Item(sqlReader.Item(0)) = sqlReader.Item(1)
-                            Else
-                                barcodeLookup.Add(sqlReader.Item(0), sqlReader.Item(1))
+                            ' A product without an EAN is not listed.
+                            If Not sqlReader.IsDBNull(0) Then
+                                If barcodeLookup.ContainsKey(sqlReader.Item(0)) Then
+                                    barcodeLookup.Item(sqlReader.Item(0)) = sqlReader.Item(1)
+                                Else
+                                    barcodeLookup.Add(sqlReader.Item(0), sqlReader.Item(1))
+                                End If
                             End If
                         Loop
                         sqlReader.Close()

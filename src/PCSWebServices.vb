@@ -195,6 +195,8 @@ Partial Public Class PCSWebServices : Inherits System.Web.Services.WebService
 
         Catch ex As Exception
             LogException(ex, "CheckCarcassMSAGradable")
+            ' A carcass that could not be checked is not graded.
+            CheckCarcassMSAGradable = False
 
         End Try
 
@@ -479,6 +481,7 @@ Partial Public Class PCSWebServices : Inherits System.Web.Services.WebService
                                       "fldMSAGradeCode = " & intGradeCode & ", " &
                                       "fldMSAFailMisc = " & intFailMisc & ", " &
                                       "fldMSAHidePullerDamage = " & intHidePullerDamage & ", " &
+                                      "fldMSAFatDist = " & IIf(blnFatDist = True, 1, 0) & ", " &
                                       "fldMSAGrader = @Grader " &
                                       "WHERE ([KILL].fldKillNumber = " & lngKillNumber & ")"
             ' The grader code comes from the operator number, and Nothing from that lookup is

@@ -40,6 +40,9 @@ Public Class RemoteGiftCard
                     pcsGiftCard.GiftCardID = drReader.GetInt32(0)
                     pcsGiftCard.Code = drReader.GetString(1)
                     pcsGiftCard.Created = drReader.GetDateTime(2)
+                    If Not drReader.IsDBNull(3) Then
+                        pcsGiftCard.Activated = drReader.GetDateTime(3)
+                    End If
                     ' Active is True only when the Active column is set and both Activated and
                     ' CurrentValue are non-null. A row flagged active without an activation date
                     ' or balance is reported as inactive.
@@ -93,6 +96,9 @@ Public Class RemoteGiftCard
                     pcsGiftCard.GiftCardID = drReader.GetInt32(0)
                     pcsGiftCard.Code = drReader.GetString(1)
                     pcsGiftCard.Created = drReader.GetDateTime(2)
+                    If Not drReader.IsDBNull(3) Then
+                        pcsGiftCard.Activated = drReader.GetDateTime(3)
+                    End If
                     pcsGiftCard.Active = drReader.GetBoolean(6) AndAlso (Not drReader.IsDBNull(3)) AndAlso (Not drReader.IsDBNull(5))
                     If drReader.IsDBNull(4) Then
                         pcsGiftCard.IsVariable = True
@@ -164,11 +170,14 @@ Public Class RemoteGiftCard
             pcsGiftCard.Created = Date.Now
             pcsGiftCard.CurrentValue = decAmount
             pcsGiftCard.InitialValue = decAmount
+            pcsGiftCard.IsVariable = False
+            pcsGiftCard.Expiry = dExpiry
 
             Using stTransaction As SqlTransaction = scConnection.BeginTransaction()
                 ' Active and Activated are left unchanged, so the card stays inactive until
-                ' ActivateGiftCard runs.
-                strSQL = "UPDATE [GiftCard] SET [Created] = @Now, [InitialValue] = @Value, [CurrentValue] = @Value, [Expiry] = @Expiry WHERE [GiftCardID] = @GiftCardID"
+                ' ActivateGiftCard runs. The Active = 0 condition leaves a card that was activated
+                ' since the check above untouched, and it is then rejected as active.
+                strSQL = "UPDATE [GiftCard] SET [Created] = @Now, [InitialValue] = @Value, [CurrentValue] = @Value, [Expiry] = @Expiry WHERE [GiftCardID] = @GiftCardID AND [Active] = 0"
                 Using cmdCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                     ' Load values for each parameter
                     cmdCommand.CommandTimeout = 5
@@ -180,7 +189,9 @@ Public Class RemoteGiftCard
                     cmdCommand.Parameters.Add("@Expiry", SqlDbType.DateTime).Value = If(dExpiry.HasValue, dExpiry.GetValueOrDefault, DBNull.Value)
 
                     ' Execute the command
-                    cmdCommand.ExecuteNonQuery()
+                    If cmdCommand.ExecuteNonQuery() = 0 Then
+                        Throw New ApplicationException("Gift card already exists, and is active.")
+                    End If
                 End Using
 
                 ' Log

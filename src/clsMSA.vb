@@ -153,8 +153,8 @@ Public Class clsMSA
 
     ''' <summary>
     ''' Grades one kill: it works out the filter groups and cut/cook stars, then stores the boning
-    ''' group only if the body is gradeable. It returns "0" when the kill is not found or an error
-    ''' comes first.
+    ''' group only if the body is gradeable. It returns "0" when the kill is not found or on an
+    ''' error, which is logged.
     ''' </summary>
     Public Shared Function Grade(ByVal dsCutCook As DataSet, ByVal lngKillNumber As Long) As String
         ' These defaults are overwritten from the kill row, except g_strWagyu, which is never read
@@ -285,7 +285,8 @@ Public Class clsMSA
                 SqlConnection.Close()
             End Using
         Catch ex As Exception
-
+            Logging.LogException(ex, "Grade")
+            boningGroup = 0
         End Try
         Return boningGroup
     End Function
@@ -328,8 +329,8 @@ Public Class clsMSA
                 ' A null loin temp or pH skips that check. An over-limit loin temperature fails
                 ' the body without recording a grade code.
                 If row("fldMSALoinTemp") IsNot DBNull.Value Then
-                    ' CONFIG must hold MSAMaxTemp, MSAMaxPH, MSAUseP8 and MSAMinFat. A missing key
-                    ' throws, the error is swallowed, and the value reached so far is returned
+                    ' CONFIG must hold MSAMaxTemp, MSAMaxPH, MSAUseP8 and MSAMinFat. A missing key,
+                    ' like a null fat value, throws, and the body then counts as not gradeable,
                     ' without the 99 update.
                     drrBodyFilters = ConfigDS.Tables(0).Select("fldConfigKey = 'MSAMaxTemp'")
                     If CDec(row("fldMSALoinTemp")) > CDec(drrBodyFilters(0)("fldConfigValue")) Then
@@ -375,7 +376,8 @@ Public Class clsMSA
             End If
 
         Catch ex As Exception
-
+            Logging.LogException(ex, "CheckIfBodyIsGradeable")
+            bIsGradeable = False
         End Try
 
         Return bIsGradeable
@@ -1077,16 +1079,18 @@ Public Class clsMSA
                     ' The stored result packs stars and the ageing crossover into one number. When
                     ' the max-day star is above 2 and equals the 0-day star, the result is stars ×
                     ' 100, e.g. 4 → 400. Otherwise it is max-day stars × 100 minus (crossover day
-                    ' + 1), e.g. max 4 with a crossover on day 12 gives 387. A max-day star of 2
-                    ' or less leaves the result at 0.
+                    ' + 1), e.g. max 4 with a crossover on day 12 gives 387; a max-day star of 3
+                    ' counts as 1 here, and is still saved as 3. A max-day star of 2 or less
+                    ' leaves the result at 0.
                     If (_tmpMaxDayStar > 2) Then
                         If (_tmpMaxDayStar = _0DayStar) Then
                             _tmpCutCookStarWBResultMin = _0DayStar * 100
                         Else
                             If (_tmpMaxDayStar = 3) Then
-                                _tmpMaxDayStar = 1
+                                _tmpCutCookStarWBResultMin = 1 * 100 - (_CrossOverDay + 1)
+                            Else
+                                _tmpCutCookStarWBResultMin = _tmpMaxDayStar * 100 - (_CrossOverDay + 1)
                             End If
-                            _tmpCutCookStarWBResultMin = _tmpMaxDayStar * 100 - (_CrossOverDay + 1)
                         End If
                     End If
 
@@ -1203,11 +1207,12 @@ Public Class clsMSA
                 Next
 
                 ' Grade methods are tried in the order the filter returned them, and the first one
-                ' whose compared cut/cooks all pass is returned.
+                ' whose compared cut/cooks all pass is returned. When the last one fails too, the
+                ' result is 99.
                 If blnPassed = True Then
                     Exit For
                 Else
-                    If _vApplied = 5 Then
+                    If i = strID.Length - 1 Then
                         _vApplied = 99
                     End If
                 End If

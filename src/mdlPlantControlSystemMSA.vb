@@ -178,6 +178,7 @@ Module mdlPlantControlSystemMSA
             ' Run Update Query against LOT table.
             SqlHelper.ExecuteNonQuery(strConnectionString, CommandType.Text, strSQL,
                                       New SqlParameter("@HungMethod", If(strHungMethod, "")))
+            UpdaeLotMSAData = True
 
         Catch ex As Exception
             ' Return Error
@@ -222,6 +223,7 @@ Module mdlPlantControlSystemMSA
             ' Run Update Query against KILL table.
             SqlHelper.ExecuteNonQuery(strConnectionString, CommandType.Text, strSQL,
                                       New SqlParameter("@MeatColour", If(strMeatColour, "")))
+            UpdateKillMSAData = True
 
         Catch ex As Exception
             ' Return Error
@@ -257,7 +259,7 @@ Module mdlPlantControlSystemMSA
             LogException(ex, "GetKillLotID")
             Dim lngLastError As Integer = Err.Number
         Finally
-            datMSACarcassData.Dispose()
+            If datMSACarcassData IsNot Nothing Then datMSACarcassData.Dispose()
         End Try
 
 
@@ -327,8 +329,8 @@ Module mdlPlantControlSystemMSA
     End Function
     Public Function ExecuteMSAGrader(lngKillNumber As Long) As String
 
-        ' WScript.Shell Run is called without its wait argument, so it returns once the grader
-        ' process starts. The group is then read from column 6 of the first data row.
+        ' WScript.Shell Run waits for the grader to finish, and the group is then read from
+        ' column 6 of the first data row.
         Try
 
             ' First save the boning data for input into grader.
@@ -341,7 +343,7 @@ Module mdlPlantControlSystemMSA
             Dim command As String = "C:\Inetpub\wwwroot\PlantControlSystemWebForms\MSA\MSAGraderV2.exe InputFile.csv"
 
             ' Run the command
-            Dim dblResult As Double = MyObject.Run(command, vbMinimizedNoFocus)
+            Dim dblResult As Double = MyObject.Run(command, vbMinimizedNoFocus, True)
 
             ' Get the boning group from hot results file.
             ExecuteMSAGrader = GetMSABoningGroupfromOutputHotFile(0)
@@ -411,7 +413,7 @@ Module mdlPlantControlSystemMSA
             inputTemp.Tables(0).Rows(0).Item(3) = CStr(datData.Tables(0).Rows(0).Item("fldBodyNo"))
 
             ' gets the producer license number for the kill.
-            lngProducerLicenseNo = GetProducerMSALicenseNo(datData.Tables(0).Rows(0).Item("fldLotNumber"))
+            lngProducerLicenseNo = GetProducerMSALicenseNo(datData.Tables(0).Rows(0).Item("fldProducerID"))
             inputTemp.Tables(0).Rows(0).Item(4) = lngProducerLicenseNo.ToString 'Producer's vendor number
             inputTemp.Tables(0).Rows(0).Item(5) = "" ' "Abbreviated kill no." 
             inputTemp.Tables(0).Rows(0).Item(6) = 0
@@ -460,8 +462,8 @@ Module mdlPlantControlSystemMSA
             ' memory.
             objConnection.Dispose()
 
-            ' If an earlier step throws, this is skipped and any InputFile.csv from a previous run
-            ' stays in place.
+            ' If an earlier step throws, this is skipped, any InputFile.csv from a previous run
+            ' stays in place, and the error goes on to the caller.
             WriteCSV(inputTemp, strConstMSAGradingPath & "\" & strMSAGradingInputFile)
 
         Catch ex As Exception
@@ -469,6 +471,8 @@ Module mdlPlantControlSystemMSA
             LogException(ex, "SaveMSABoningDataForGrading")
             If objConnection.State = ConnectionState.Open Then objConnection.Close()
             Dim lngLastError As Integer = Err.Number
+            ' The caller must not grade a previous kill's input file.
+            Throw
 
         End Try
 
@@ -480,9 +484,9 @@ Module mdlPlantControlSystemMSA
     ''' </summary>
     Public Function GetMSABoningGroupfromOutputHotFile(intRecordNumber As Integer) As String
 
+        Dim objConnection As New OleDbConnection
         Try
 
-            Dim objConnection As New OleDbConnection
             'Connection to open files with
             Dim strInputFile As String
             Dim strSQL As String
@@ -531,6 +535,7 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetMSABoningGroupfromOutputHotFile")
+            If objConnection.State = ConnectionState.Open Then objConnection.Close()
             Dim lngLastError As Integer = Err.Number
 
         End Try
@@ -1078,395 +1083,399 @@ Module mdlPlantControlSystemMSA
             Dim evalHGPArray(40) As Double
             Dim evalCarcass(40) As Double
 
-            ' Clear MSA Score to search against.
-            ClearMSACutScores()
+            ' MSACutScores and htMuscleScores are shared by every request, so one grading at
+            ' a time fills and reads them.
+            SyncLock MSACutScores
+                ' Clear MSA Score to search against.
+                ClearMSACutScores()
 
-            ' Load MSA Muscle Codes into array.
-            datData = ReturnSQLDatabaseTableDataset("SELECT TOP 100 PERCENT dbo.MSAMUSCLE.* FROM dbo.MSAMUSCLE ORDER BY fldMSAMuscleIndex")
+                ' Load MSA Muscle Codes into array.
+                datData = ReturnSQLDatabaseTableDataset("SELECT TOP 100 PERCENT dbo.MSAMUSCLE.* FROM dbo.MSAMUSCLE ORDER BY fldMSAMuscleIndex")
 
-            ' MSAMUSCLE must have at least 40 rows. Their fldMSAMuscleIndex order sets the muscle
-            ' index used by every array here and by CalculateBoningGroup.
-            For cnt = 1 To 40
+                ' MSAMUSCLE must have at least 40 rows. Their fldMSAMuscleIndex order sets the muscle
+                ' index used by every array here and by CalculateBoningGroup.
+                For cnt = 1 To 40
 
-                ' Rows 0 to 4 of mUnbleached and mBleached are AT, TC, TS, TL, TX, matching
-                ' intHang 1 to 5.
-                mUnbleached(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleATH")
-                mUnbleached(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTCH")
-                mUnbleached(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTSH")
-                mUnbleached(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTLH")
-                mUnbleached(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTXH")
-                mBleached(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleATA")
-                mBleached(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTCA")
-                mBleached(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTSA")
-                mBleached(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTLA")
-                mBleached(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTXA")
-                bleachMSA(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleCode")
-                ' By their use below, DressingPercentage is the breed coefficient and
-                ' MaximumPurebredEffect the OSS coefficient. OSSEffect is the marbling
-                ' coefficient, MuscleClass the milk-fed vealer term and ShoulderClass the HGP
-                ' term.
-                DressingPercentage(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleEPBI")
-                MaximumPurebredEffect(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleUOSS")
-                OSSEffect(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleUMB")
-                SexAdjustment(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleSEX")
-                MuscleClass(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleMFV")
-                ShoulderClass(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleHGPC")
-                ' mxBases rows follow the sBases order. CheckMuscleGrade reads its limit columns 3
-                ' to 10 in the same order, and a base of 0 leaves that method unscored.
-                mxBases(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseGRL")
-                mxBases(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseRST")
-                mxBases(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSFR")
-                mxBases(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseTSL")
-                mxBases(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSCT")
-                mxBases(5, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseCRN")
-                mxBases(6, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSSB")
-                mxBases(7, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseYAK")
+                    ' Rows 0 to 4 of mUnbleached and mBleached are AT, TC, TS, TL, TX, matching
+                    ' intHang 1 to 5.
+                    mUnbleached(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleATH")
+                    mUnbleached(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTCH")
+                    mUnbleached(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTSH")
+                    mUnbleached(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTLH")
+                    mUnbleached(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTXH")
+                    mBleached(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleATA")
+                    mBleached(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTCA")
+                    mBleached(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTSA")
+                    mBleached(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTLA")
+                    mBleached(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleTXA")
+                    bleachMSA(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleCode")
+                    ' By their use below, DressingPercentage is the breed coefficient and
+                    ' MaximumPurebredEffect the OSS coefficient. OSSEffect is the marbling
+                    ' coefficient, MuscleClass the milk-fed vealer term and ShoulderClass the HGP
+                    ' term.
+                    DressingPercentage(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleEPBI")
+                    MaximumPurebredEffect(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleUOSS")
+                    OSSEffect(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleUMB")
+                    SexAdjustment(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleSEX")
+                    MuscleClass(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleMFV")
+                    ShoulderClass(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleHGPC")
+                    ' mxBases rows follow the sBases order. CheckMuscleGrade reads its limit columns 3
+                    ' to 10 in the same order, and a base of 0 leaves that method unscored.
+                    mxBases(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseGRL")
+                    mxBases(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseRST")
+                    mxBases(2, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSFR")
+                    mxBases(3, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseTSL")
+                    mxBases(4, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSCT")
+                    mxBases(5, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseCRN")
+                    mxBases(6, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseSSB")
+                    mxBases(7, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAMuscleBaseYAK")
 
-            Next cnt
+                Next cnt
 
-            ' Fill UOSS and OSSC array.
-            datData = ReturnSQLDatabaseTableDataset("SELECT dbo.MSAUOSS.* FROM dbo.MSAUOSS")
+                ' Fill UOSS and OSSC array.
+                datData = ReturnSQLDatabaseTableDataset("SELECT dbo.MSAUOSS.* FROM dbo.MSAUOSS")
 
-            ' MSAUOSS needs at least 51 rows. There is no ORDER BY, so row order is whatever the
-            ' server returns.
-            For cnt = 1 To 51
-                iUoss(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAUOSS")
-                iUoss(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAOSSC")
-            Next cnt
+                ' MSAUOSS needs at least 51 rows. There is no ORDER BY, so row order is whatever the
+                ' server returns.
+                For cnt = 1 To 51
+                    iUoss(0, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAUOSS")
+                    iUoss(1, cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAOSSC")
+                Next cnt
 
-            ' Load Adjusted days.
-            datData = ReturnSQLDatabaseTableDataset("SELECT dbo.MSAADJDAYS.* FROM dbo.MSAADJDAYS")
+                ' Load Adjusted days.
+                datData = ReturnSQLDatabaseTableDataset("SELECT dbo.MSAADJDAYS.* FROM dbo.MSAADJDAYS")
 
-            ' MSAADJDAYS needs at least 60 rows, one per day, taken in server row order.
-            For cnt = 1 To 60
-                LiveMaturityDays(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAAdjValue")
-            Next cnt
+                ' MSAADJDAYS needs at least 60 rows, one per day, taken in server row order.
+                For cnt = 1 To 60
+                    LiveMaturityDays(cnt - 1) = datData.Tables(0).Rows(cnt - 1).Item("fldMSAAdjValue")
+                Next cnt
 
-            ' Load bases array. 
-            sBases(0) = "GRL"
-            sBases(1) = "RST"
-            sBases(2) = "SFR"
-            sBases(3) = "TSL"
-            sBases(4) = "SCT"
-            sBases(5) = "CRN"
-            sBases(6) = "SSB"
-            sBases(7) = "YAK"
+                ' Load bases array. 
+                sBases(0) = "GRL"
+                sBases(1) = "RST"
+                sBases(2) = "SFR"
+                sBases(3) = "TSL"
+                sBases(4) = "SCT"
+                sBases(5) = "CRN"
+                sBases(6) = "SSB"
+                sBases(7) = "YAK"
 
 
-            ' Apply MSA Grader Algorithm
-            eval = 0
+                ' Apply MSA Grader Algorithm
+                eval = 0
 
-            If blnMSAOverride Then
-                vUoss += 10
-                vUpH = 5.7
-                vUtemp = 7
-                vUmb = 100
-            End If
+                If blnMSAOverride Then
+                    vUoss += 10
+                    vUpH = 5.7
+                    vUtemp = 7
+                    vUmb = 100
+                End If
 
-            Dim sngMB As Single
-            Dim strBoningGroup As String
+                Dim sngMB As Single
+                Dim strBoningGroup As String
 
-            If blnMSARibFatOverride Then
+                If blnMSARibFatOverride Then
 
-                ' Adjust if Code is < 5 then make 0 linear number.
+                    ' Adjust if Code is < 5 then make 0 linear number.
 
-                If vRibFat < 5 Then
-                    vRibFat = 0
-                Else
-
-                    ' Adjust rib fat for sex
-                    If UCase(vSex) = "M" Then
-
-                        ' Calculate rib fat depth based on data - males
-                        If (-1.7 + (0.4 * vRibFat) + (0.01 * vHSCW)) > 0 Then
-                            vRibFat = -1.7 + (0.4 * vRibFat) + (0.01 * vHSCW)
-                        Else
-                            vRibFat = 0
-                        End If
-
+                    If vRibFat < 5 Then
+                        vRibFat = 0
                     Else
 
-                        ' Calculate rib fat depth based on data - females
-                        If (-4.3 + (0.4 * vRibFat) + (0.03 * vHSCW)) > 0 Then
-                            vRibFat = -4.3 + (0.4 * vRibFat) + (0.03 * vHSCW)
+                        ' Adjust rib fat for sex
+                        If UCase(vSex) = "M" Then
+
+                            ' Calculate rib fat depth based on data - males
+                            If (-1.7 + (0.4 * vRibFat) + (0.01 * vHSCW)) > 0 Then
+                                vRibFat = -1.7 + (0.4 * vRibFat) + (0.01 * vHSCW)
+                            Else
+                                vRibFat = 0
+                            End If
+
                         Else
-                            vRibFat = 0
+
+                            ' Calculate rib fat depth based on data - females
+                            If (-4.3 + (0.4 * vRibFat) + (0.03 * vHSCW)) > 0 Then
+                                vRibFat = -4.3 + (0.4 * vRibFat) + (0.03 * vHSCW)
+                            Else
+                                vRibFat = 0
+                            End If
+
                         End If
 
                     End If
 
                 End If
 
-            End If
-
-            ' Check what percentage of the pure heritage of the carcass.
-            vEpbi1 = 0
-            ' "X" in place of a breed percentage switches to the hump-only estimate.
-            If UCase(vEpbi) = "X" Then
-                vEpbi1 = 110
-            Else
-                vEpbi1 = vEpbi
-            End If
-
-            ' Convert hump height from MM to CM and adjust for carcass weight.
-            vHump1 = CDbl(vHump / 10) - (CStr(vHSCW) / 100) - 4.0
-            ' Hump 120 mm at 250 kg gives 12 - 2.5 - 4 = 5.5. That is times 10 (55), or times 20
-            ' (110) when breed is "X", then clamped to 0..100 below.
-            If (vEpbi1 = 110) Then
-                vEpbi1 = vHump1 * 20.0
-            Else
-                vEpbi1 = vHump1 * 10.0
-            End If
-
-            ' Set and apply maximum limit
-            If (vEpbi1 > 100) Then
-                vEpbi1 = 100
-            End If
-
-            ' Set and apply minimum limit
-            If (vEpbi1 < 0) Then
+                ' Check what percentage of the pure heritage of the carcass.
                 vEpbi1 = 0
-            End If
+                ' "X" in place of a breed percentage switches to the hump-only estimate.
+                If UCase(vEpbi) = "X" Then
+                    vEpbi1 = 110
+                Else
+                    vEpbi1 = vEpbi
+                End If
 
-            ' Use the greater of the hump based and the recorded breed percentage.
-            If UCase(vEpbi) <> "X" Then
-                ' The larger of recorded and hump-based figures is used: recorded 40 with estimate
-                ' 55 uses 55, and recorded 70 uses 70.
-                If vEpbi1 < vEpbi Then
-                    epbi = vEpbi
+                ' Convert hump height from MM to CM and adjust for carcass weight.
+                vHump1 = CDbl(vHump / 10) - (CStr(vHSCW) / 100) - 4.0
+                ' Hump 120 mm at 250 kg gives 12 - 2.5 - 4 = 5.5. That is times 10 (55), or times 20
+                ' (110) when breed is "X", then clamped to 0..100 below.
+                If (vEpbi1 = 110) Then
+                    vEpbi1 = vHump1 * 20.0
+                Else
+                    vEpbi1 = vHump1 * 10.0
+                End If
+
+                ' Set and apply maximum limit
+                If (vEpbi1 > 100) Then
+                    vEpbi1 = 100
+                End If
+
+                ' Set and apply minimum limit
+                If (vEpbi1 < 0) Then
+                    vEpbi1 = 0
+                End If
+
+                ' Use the greater of the hump based and the recorded breed percentage.
+                If UCase(vEpbi) <> "X" Then
+                    ' The larger of recorded and hump-based figures is used: recorded 40 with estimate
+                    ' 55 uses 55, and recorded 70 uses 70.
+                    If vEpbi1 < vEpbi Then
+                        epbi = vEpbi
+                    Else
+                        epbi = vEpbi1
+                    End If
                 Else
                     epbi = vEpbi1
                 End If
-            Else
-                epbi = vEpbi1
-            End If
 
-            ' Get hanging method.
-            Select Case UCase(vHang)
-                ' intHang picks the row of mUnbleached and mBleached. Any other hang code leaves
-                ' it at 0 and the first use at index -1 throws, so vHang must be AT, TC, TS, TL or
-                ' TX in any case.
-                Case "AT"
-                    intHang = 1
-                Case "TC"
-                    intHang = 2
-                Case "TS"
-                    intHang = 3
-                Case "TL"
-                    intHang = 4
-                Case "TX"
-                    intHang = 5
-            End Select
+                ' Get hanging method.
+                Select Case UCase(vHang)
+                    ' intHang picks the row of mUnbleached and mBleached. Any other hang code leaves
+                    ' it at 0 and the first use at index -1 throws, so vHang must be AT, TC, TS, TL or
+                    ' TX in any case.
+                    Case "AT"
+                        intHang = 1
+                    Case "TC"
+                        intHang = 2
+                    Case "TS"
+                        intHang = 3
+                    Case "TL"
+                        intHang = 4
+                    Case "TX"
+                        intHang = 5
+                End Select
 
-            If UCase(vRinseFlush) = "Y" Then
-                ' Rinse and flush scales weight before the OSS adjustment: 300 becomes 292.5.
-                bleach = vHSCW * 0.975
-            Else
-                bleach = vHSCW
-            End If
-
-            ' Get OSSC associated with the OSS.
-            For intOssIndex = 1 To 51
-                ' The match against fldMSAUOSS is exact. The last matching row wins, and no match
-                ' leaves ossc at 0.
-                If iUoss(0, intOssIndex - 1) = vUoss Then ossc = iUoss(1, intOssIndex - 1)
-            Next
-
-            ' Sex adjustment.
-            If UCase(vSex) = "F" Then
-                ' ossc 3 gives 0.3 - 0.063 = 0.237.
-                sex = 0.3 - (0.007 * (ossc ^ 2.0))
-            Else
-                sex = 0.0
-            End If
-
-            ' Adjust OSS
-            adjDays = (bleach - 280)
-            ' adjDays is weight above 280, not a day count: 292.5 gives 12.5. With ossc 2 and
-            ' adjDays 0, iss = 3.2584 - 1.6716 + 0.24988 - 0.01824 = 1.81844.
-            iss = 3.2584 - (0.8358 * ossc) + (0.06247 * (ossc ^ 2)) - (0.00228 * (ossc ^ 3)) + (((-0.000702) + (0.000912 * ossc)) * adjDays)
-
-            iss += sex
-
-            ' pH is corrected toward a loin temperature of 7: pH 5.6 at 12 gives 5.65.
-            pH = vUpH + (0.01 * (vUtemp - 7))
-
-            ' Get hormone growth promote.
-            If (UCase(vHGP) = "N") Then
-                hgp = 0.0
-                growthEffect = 0.01
-            Else
-                hgp = 1.0
-                growthEffect = -0.06
-            End If
-
-            ' Adjust for saleyard.
-            If UCase(vSaleYard) = "Y" Then
-                eval = eval - 5.0
-            End If
-
-            ' Adjust rib fat for rinse status.
-            If UCase(vRinseFlush) = "Y" Then
-                ' Calculate fat adjustment.
-                pint = 10.79 - (13.37 / (((vRibFat - 1) + 0.5) ^ 0.1))
-            Else
-                ' Calculate fat adjustment
-                pint = 10.79 - (13.37 / ((vRibFat + 0.5) ^ 0.1))
-            End If
-
-            ' Set overall evaluation to = overall evaluation + pint.
-            eval = eval + pint
-
-            ' Adjust overall eval for pH.
-            evalPHU = -5.0 * (System.Math.Abs((pH - 5.5)) ^ 1.6)
-            ' pH 5.65 gives -5 * 0.15^1.6, about -0.24, and pH 5.5 adds nothing. By this point
-            ' eval already holds the saleyard -5 and pint; rib fat 6 without rinse gives pint =
-            ' 10.79 - 13.37 / 6.5^0.1, about -0.30.
-            eval = eval + evalPHU
-
-            ' This test uses the raw OSS value, not the looked-up ossc.
-            If (vUoss >= 500) And (UCase(vSex) = "F") Then
-                eval = eval - 4.0
-            End If
-
-            ' Evaluate each muscle.
-            For intMuscle = 1 To 40
-
-                evalMuscle(intMuscle - 1) = eval
-
-                ' Sex adjustment
-                If UCase(vSex) = "F" Then
-                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + SexAdjustment(intMuscle - 1)
+                If UCase(vRinseFlush) = "Y" Then
+                    ' Rinse and flush scales weight before the OSS adjustment: 300 becomes 292.5.
+                    bleach = vHSCW * 0.975
+                Else
+                    bleach = vHSCW
                 End If
 
-                ' Milk fed vealer
-                If UCase(vMFV) = "Y" Then
-                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + MuscleClass(intMuscle - 1)
-                End If
-
-                ' Marbling adjustment
-                sngMB = CSng(vUmb)
-                If sngMB > 500 Then
-                    ' Marbling above 500 is compressed toward 1025: 700 becomes 500 + 525 * 200 /
-                    ' 725, about 644.8. mbAdj then scales the distance from 260.
-                    sngMB = CSng(500 + ((525 * (vUmb - 500)) / (vUmb + 25)))
-                End If
-                mbAdj = OSSEffect(intMuscle - 1) * (sngMB - 260)
-                evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + mbAdj
-
-                ' Breed adjustment
-                breedAdj = -epbi * DressingPercentage(intMuscle - 1)
-                evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + breedAdj
-
-                ' Hanging method
-                evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + mUnbleached(intHang - 1, intMuscle - 1)
-
-                ' OSS adjustment
-                ossAdj = iss * MaximumPurebredEffect(intMuscle - 1)
-                evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + ossAdj
-
-                ' Hormone growth promotant
-                evalHGP = 1 + (growthEffect * ShoulderClass(intMuscle - 1) * (1 - (0.07 * hgp * mBleached(0, intMuscle - 1) * 0)))
-                evalHGPTwo = 1 + (growthEffect * ShoulderClass(intMuscle - 1) * (1 - (0.07 * hgp * mBleached(0, intMuscle - 1) * 1)))
-
-                evalCarcass(intMuscle - 1) = (evalHGPTwo - evalHGP)
-                evalHGPArray(intMuscle - 1) = evalHGP
-
-            Next
-
-            ' Score each muscle and cooking method.
-            For intMuscle = 1 To 40
-                For listItem = 1 To 8
-                    If mxBases(listItem - 1, intMuscle - 1) > 0 Then
-
-                        ' The day-5 score takes 10 off the maturity value, while the day-60 score
-                        ' and the day search below take off 5. LiveMaturityDays index 4 is day 5
-                        ' and index 59 is day 60.
-                        Dim dblScoreDay5 As Double = mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(4) - 10)) _
-                                                     + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(4) - 10)
-
-                        ' Above 76.49 is five stars, above 63.49 four, above 45.49 three, and
-                        ' anything else two. Five stars at day 5 also sets day 60 to five and
-                        ' skips the day-60 scoring.
-                        If dblScoreDay5 > 76.49 Then
-                            intStarsDay5 = 5
-                            intStarsDay60 = 5
-                        Else
-                            If dblScoreDay5 > 63.49 Then
-                                intStarsDay5 = 4
-                            ElseIf dblScoreDay5 > 45.49 Then
-                                intStarsDay5 = 3
-                            ElseIf dblScoreDay5 < 45.4998 Then
-                                intStarsDay5 = 2
-                            End If
-
-                            Dim dblScoreDay60 As Double = mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(59) - 5)) _
-                                                          + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(59) - 5)
-
-                            If dblScoreDay60 > 76.49 Then
-                                intStarsDay60 = 5
-                                dblStarCutOff = 76.49
-                            ElseIf dblScoreDay60 > 63.49 Then
-                                intStarsDay60 = 4
-                                dblStarCutOff = 63.49
-                            ElseIf dblScoreDay60 > 45.49 Then
-                                intStarsDay60 = 3
-                                dblStarCutOff = 45.49
-                            ElseIf dblScoreDay60 < 45.4998 Then
-                                intStarsDay60 = 2
-                                ' A cut still at two stars on day 60 is not written, so its cell
-                                ' keeps the 0 from ClearMSACutScores.
-                                Continue For
-                            End If
-
-                            ' Find the day at which the higher grade is reached.
-                            If intStarsDay60 > intStarsDay5 Then
-                                ' Walks down from day 60 to the last day whose score is below the
-                                ' cutoff, then sets dblDay to the day after it, the first day the
-                                ' higher grade holds. If no day is below, the loop runs to the end
-                                ' and leaves dblDay at 0. Scores are compared in Single precision.
-                                For dblDay = 60 To 1 Step -1
-                                    If CSng(mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(dblDay - 1) - 5)) _
-                                            + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(dblDay - 1) - 5)) < CSng(dblStarCutOff) Then
-                                        dblDay = dblDay + 1
-                                        Exit For
-                                    End If
-                                Next
-                            End If
-                        End If
-
-                        If intStarsDay60 = intStarsDay5 Then
-                            ' Equal stars give 300, 400 or 500. Two stars gives 200, which
-                            ' ConvertStarValue turns into 0.
-                            MSACutScores(listItem - 1, intMuscle - 1) = ConvertStarValue(intStarsDay5 * 100)
-                        Else
-                            If intStarsDay60 = 3 Then intStarsDay60 = 1
-                            ' A grade reached only after day 5 carries the day it is reached. Four
-                            ' stars first reached on day 20 gives 400 - 20 - 1 = 379. A rise to
-                            ' three stars uses 1 in place of 3, so day 20 gives 79.
-                            ' ConvertStarValue keeps the value for days 5 to 35. Earlier days
-                            ' round up to the full grade (day 3 at four stars gives 396, then
-                            ' 400). Later days round down (day 40 gives 359, then 300).
-                            MSACutScores(listItem - 1, intMuscle - 1) = ConvertStarValue(intStarsDay60 * 100 - dblDay - 1)
-                        End If
-
-                    End If
+                ' Get OSSC associated with the OSS.
+                For intOssIndex = 1 To 51
+                    ' The match against fldMSAUOSS is exact. The last matching row wins, and no match
+                    ' leaves ossc at 0.
+                    If iUoss(0, intOssIndex - 1) = vUoss Then ossc = iUoss(1, intOssIndex - 1)
                 Next
-            Next
 
-            ' Pass variables to search routine.
-            strBoningGroup = CalculateBoningGroup(MSACutScores, bleachMSA, ConvertNullToEmptyString(vHang), lngKillNumber)
+                ' Sex adjustment.
+                If UCase(vSex) = "F" Then
+                    ' ossc 3 gives 0.3 - 0.063 = 0.237.
+                    sex = 0.3 - (0.007 * (ossc ^ 2.0))
+                Else
+                    sex = 0.0
+                End If
 
-            ' update kill table with Boning group.
-            UpdateMSABoningGroup(lngKillNumber, strBoningGroup)
+                ' Adjust OSS
+                adjDays = (bleach - 280)
+                ' adjDays is weight above 280, not a day count: 292.5 gives 12.5. With ossc 2 and
+                ' adjDays 0, iss = 3.2584 - 1.6716 + 0.24988 - 0.01824 = 1.81844.
+                iss = 3.2584 - (0.8358 * ossc) + (0.06247 * (ossc ^ 2)) - (0.00228 * (ossc ^ 3)) + (((-0.000702) + (0.000912 * ossc)) * adjDays)
 
-            ' Add muscle scores to hashtable.
-            htMuscleScores = ConvertMuscleScoreToHashTable(MSACutScores, bleachMSA)
+                iss += sex
 
-            ' Add boning group to hashtable.
-            htMuscleScores.Add("BoningGroup", strBoningGroup)
+                ' pH is corrected toward a loin temperature of 7: pH 5.6 at 12 gives 5.65.
+                pH = vUpH + (0.01 * (vUtemp - 7))
 
-            Return htMuscleScores
+                ' Get hormone growth promote.
+                If (UCase(vHGP) = "N") Then
+                    hgp = 0.0
+                    growthEffect = 0.01
+                Else
+                    hgp = 1.0
+                    growthEffect = -0.06
+                End If
+
+                ' Adjust for saleyard.
+                If UCase(vSaleYard) = "Y" Then
+                    eval = eval - 5.0
+                End If
+
+                ' Adjust rib fat for rinse status.
+                If UCase(vRinseFlush) = "Y" Then
+                    ' Calculate fat adjustment.
+                    pint = 10.79 - (13.37 / (((vRibFat - 1) + 0.5) ^ 0.1))
+                Else
+                    ' Calculate fat adjustment
+                    pint = 10.79 - (13.37 / ((vRibFat + 0.5) ^ 0.1))
+                End If
+
+                ' Set overall evaluation to = overall evaluation + pint.
+                eval = eval + pint
+
+                ' Adjust overall eval for pH.
+                evalPHU = -5.0 * (System.Math.Abs((pH - 5.5)) ^ 1.6)
+                ' pH 5.65 gives -5 * 0.15^1.6, about -0.24, and pH 5.5 adds nothing. By this point
+                ' eval already holds the saleyard -5 and pint; rib fat 6 without rinse gives pint =
+                ' 10.79 - 13.37 / 6.5^0.1, about -0.30.
+                eval = eval + evalPHU
+
+                ' This test uses the raw OSS value, not the looked-up ossc.
+                If (vUoss >= 500) And (UCase(vSex) = "F") Then
+                    eval = eval - 4.0
+                End If
+
+                ' Evaluate each muscle.
+                For intMuscle = 1 To 40
+
+                    evalMuscle(intMuscle - 1) = eval
+
+                    ' Sex adjustment
+                    If UCase(vSex) = "F" Then
+                        evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + SexAdjustment(intMuscle - 1)
+                    End If
+
+                    ' Milk fed vealer
+                    If UCase(vMFV) = "Y" Then
+                        evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + MuscleClass(intMuscle - 1)
+                    End If
+
+                    ' Marbling adjustment
+                    sngMB = CSng(vUmb)
+                    If sngMB > 500 Then
+                        ' Marbling above 500 is compressed toward 1025: 700 becomes 500 + 525 * 200 /
+                        ' 725, about 644.8. mbAdj then scales the distance from 260.
+                        sngMB = CSng(500 + ((525 * (vUmb - 500)) / (vUmb + 25)))
+                    End If
+                    mbAdj = OSSEffect(intMuscle - 1) * (sngMB - 260)
+                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + mbAdj
+
+                    ' Breed adjustment
+                    breedAdj = -epbi * DressingPercentage(intMuscle - 1)
+                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + breedAdj
+
+                    ' Hanging method
+                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + mUnbleached(intHang - 1, intMuscle - 1)
+
+                    ' OSS adjustment
+                    ossAdj = iss * MaximumPurebredEffect(intMuscle - 1)
+                    evalMuscle(intMuscle - 1) = evalMuscle(intMuscle - 1) + ossAdj
+
+                    ' Hormone growth promotant
+                    evalHGP = 1 + (growthEffect * ShoulderClass(intMuscle - 1) * (1 - (0.07 * hgp * mBleached(0, intMuscle - 1) * 0)))
+                    evalHGPTwo = 1 + (growthEffect * ShoulderClass(intMuscle - 1) * (1 - (0.07 * hgp * mBleached(0, intMuscle - 1) * 1)))
+
+                    evalCarcass(intMuscle - 1) = (evalHGPTwo - evalHGP)
+                    evalHGPArray(intMuscle - 1) = evalHGP
+
+                Next
+
+                ' Score each muscle and cooking method.
+                For intMuscle = 1 To 40
+                    For listItem = 1 To 8
+                        If mxBases(listItem - 1, intMuscle - 1) > 0 Then
+
+                            ' The day-5 score takes 10 off the maturity value, while the day-60 score
+                            ' and the day search below take off 5. LiveMaturityDays index 4 is day 5
+                            ' and index 59 is day 60.
+                            Dim dblScoreDay5 As Double = mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(4) - 10)) _
+                                                         + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(4) - 10)
+
+                            ' Above 76.49 is five stars, above 63.49 four, above 45.49 three, and
+                            ' anything else two. Five stars at day 5 also sets day 60 to five and
+                            ' skips the day-60 scoring.
+                            If dblScoreDay5 > 76.49 Then
+                                intStarsDay5 = 5
+                                intStarsDay60 = 5
+                            Else
+                                If dblScoreDay5 > 63.49 Then
+                                    intStarsDay5 = 4
+                                ElseIf dblScoreDay5 > 45.49 Then
+                                    intStarsDay5 = 3
+                                ElseIf dblScoreDay5 < 45.4998 Then
+                                    intStarsDay5 = 2
+                                End If
+
+                                Dim dblScoreDay60 As Double = mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(59) - 5)) _
+                                                              + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(59) - 5)
+
+                                If dblScoreDay60 > 76.49 Then
+                                    intStarsDay60 = 5
+                                    dblStarCutOff = 76.49
+                                ElseIf dblScoreDay60 > 63.49 Then
+                                    intStarsDay60 = 4
+                                    dblStarCutOff = 63.49
+                                ElseIf dblScoreDay60 > 45.49 Then
+                                    intStarsDay60 = 3
+                                    dblStarCutOff = 45.49
+                                ElseIf dblScoreDay60 < 45.4998 Then
+                                    intStarsDay60 = 2
+                                    ' A cut still at two stars on day 60 is not written, so its cell
+                                    ' keeps the 0 from ClearMSACutScores.
+                                    Continue For
+                                End If
+
+                                ' Find the day at which the higher grade is reached.
+                                If intStarsDay60 > intStarsDay5 Then
+                                    ' Walks down from day 60 to the last day whose score is below the
+                                    ' cutoff, then sets dblDay to the day after it, the first day the
+                                    ' higher grade holds. If no day is below, the loop runs to the end
+                                    ' and leaves dblDay at 0. Scores are compared in Single precision.
+                                    For dblDay = 60 To 1 Step -1
+                                        If CSng(mxBases(listItem - 1, intMuscle - 1) * (evalHGPArray(intMuscle - 1) + evalCarcass(intMuscle - 1) * (LiveMaturityDays(dblDay - 1) - 5)) _
+                                                + evalMuscle(intMuscle - 1) + mBleached(intHang - 1, intMuscle - 1) * (LiveMaturityDays(dblDay - 1) - 5)) < CSng(dblStarCutOff) Then
+                                            dblDay = dblDay + 1
+                                            Exit For
+                                        End If
+                                    Next
+                                End If
+                            End If
+
+                            If intStarsDay60 = intStarsDay5 Then
+                                ' Equal stars give 300, 400 or 500. Two stars gives 200, which
+                                ' ConvertStarValue turns into 0.
+                                MSACutScores(listItem - 1, intMuscle - 1) = ConvertStarValue(intStarsDay5 * 100)
+                            Else
+                                If intStarsDay60 = 3 Then intStarsDay60 = 1
+                                ' A grade reached only after day 5 carries the day it is reached. Four
+                                ' stars first reached on day 20 gives 400 - 20 - 1 = 379. A rise to
+                                ' three stars uses 1 in place of 3, so day 20 gives 79.
+                                ' ConvertStarValue keeps the value for days 5 to 35. Earlier days
+                                ' round up to the full grade (day 3 at four stars gives 396, then
+                                ' 400). Later days round down (day 40 gives 359, then 300).
+                                MSACutScores(listItem - 1, intMuscle - 1) = ConvertStarValue(intStarsDay60 * 100 - dblDay - 1)
+                            End If
+
+                        End If
+                    Next
+                Next
+
+                ' Pass variables to search routine.
+                strBoningGroup = CalculateBoningGroup(MSACutScores, bleachMSA, ConvertNullToEmptyString(vHang), lngKillNumber)
+
+                ' update kill table with Boning group.
+                UpdateMSABoningGroup(lngKillNumber, strBoningGroup)
+
+                ' Add muscle scores to hashtable.
+                htMuscleScores = ConvertMuscleScoreToHashTable(MSACutScores, bleachMSA)
+
+                ' Add boning group to hashtable.
+                htMuscleScores.Add("BoningGroup", strBoningGroup)
+
+                Return htMuscleScores
+            End SyncLock
 
         Catch ex As Exception
             ' Return Error
@@ -1756,12 +1765,13 @@ Module mdlPlantControlSystemMSA
     Public Sub WriteCSV(myDataSet As DataSet, strFileName As String)
         ' This Sub Writes the DataSet CSV file 
 
+        Dim objFile As TextWriter = Nothing
         Try
 
             ' Create output file.
             If File.Exists(strFileName) Then Kill(strFileName)
 
-            Dim objFile As TextWriter = File.CreateText(strFileName)
+            objFile = File.CreateText(strFileName)
 
             Dim counter As Integer = 0
             Dim rowCounter As Integer = 0
@@ -1805,6 +1815,7 @@ Module mdlPlantControlSystemMSA
 
         Catch ex As Exception
             LogException(ex, "WriteCSV")
+            If objFile IsNot Nothing Then objFile.Close()
 
             Dim lngLastError As Integer = Err.Number
 

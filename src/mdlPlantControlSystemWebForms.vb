@@ -266,10 +266,9 @@ Module mdlPlantControlSystemWebForms
             Dim dsKey As New DataSet
 
             Dim strConnection As String = My.Settings.ConnectionString
-            ' The choice between UPDATE and INSERT depends on the current value being non-empty. A
-            ' key whose stored value is empty or null is treated like a missing key, and an INSERT
-            ' runs.
-            If GetConfigKeyValue(strKey) <> "" Then
+            ' The choice between UPDATE and INSERT depends on whether the key has a row, whatever
+            ' its value; if that lookup fails, neither runs.
+            If SqlHelper.ExecuteScalar(strConnection, CommandType.Text, "SELECT COUNT(*) FROM [CONFIG] WHERE (fldConfigKey = @Key)", New SqlParameter("@Key", strKey)) > 0 Then
                 SqlHelper.ExecuteNonQuery(strConnection, CommandType.Text, "UPDATE  [CONFIG] SET fldConfigValue = '" & Replace(strValue, "'", "''") & "' WHERE (fldConfigKey = '" & Replace(strKey, "'", "''") & "')")
             Else
                 SqlHelper.ExecuteNonQuery(strConnection, CommandType.Text, "INSERT INTO  [CONFIG] (fldConfigKey,fldConfigValue) VALUES ('" & Replace(strKey, "'", "''") & "','" & Replace(strValue, "'", "''") & "')")

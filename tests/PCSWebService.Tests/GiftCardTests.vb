@@ -29,7 +29,8 @@ Public Class GiftCardTests
             Assert.False(rgcLoaded.IsVariable)
             Assert.Equal(#12/31/2027#, rgcLoaded.Expiry.Value)
             ' An inactive card is made again with the new amount; an active one is refused.
-            RemoteGiftCard.CreateGiftCard(scConnection, "GC-NEW", 75D, "Shop 2", Nothing)
+            Dim rgcRecreated As RemoteGiftCard = RemoteGiftCard.CreateGiftCard(scConnection, "GC-NEW", 75D, "Shop 2", Nothing)
+            Assert.Null(rgcRecreated.Expiry)
             Dim rgcAgain As RemoteGiftCard = RemoteGiftCard.LoadGiftCardByID(scConnection, rgcCard.GiftCardID)
             Assert.Equal(75D, rgcAgain.CurrentValue)
             Assert.Null(rgcAgain.Expiry)
@@ -49,7 +50,9 @@ Public Class GiftCardTests
             rgcFixed.ActivateGiftCard(scConnection, "Shop 1")
             Assert.True(rgcFixed.Active)
             Assert.Equal(40D, rgcFixed.CurrentValue)
-            Assert.True(RemoteGiftCard.LoadGiftCardByID(scConnection, rgcFixed.GiftCardID).Active)
+            Dim rgcLoaded As RemoteGiftCard = RemoteGiftCard.LoadGiftCardByID(scConnection, rgcFixed.GiftCardID)
+            Assert.True(rgcLoaded.Active)
+            Assert.Equal(rgcFixed.Activated, rgcLoaded.Activated)
             Assert.Throws(Of ApplicationException)(Sub() rgcFixed.ActivateGiftCard(scConnection, "Shop 1"))
 
             ' A card without an initial value takes the amount given when it is activated.
@@ -61,6 +64,10 @@ Public Class GiftCardTests
             Dim rgcReloaded As RemoteGiftCard = RemoteGiftCard.LoadGiftCardByCode(scConnection, "GC-VAR")
             Assert.True(rgcReloaded.Active)
             Assert.Equal(33D, rgcReloaded.CurrentValue)
+            Assert.Equal(rgcVariable.Activated, rgcReloaded.Activated)
+            ' A variable placeholder made again with an amount is a fixed-value card.
+            RunSql("DELETE FROM GiftCard WHERE Code = 'GC-VAR2'; INSERT INTO GiftCard (Code, Created, Active) VALUES ('GC-VAR2', GETDATE(), 0)", True)
+            RemoteGiftCard.CreateGiftCard(scConnection, "GC-VAR2", 15D, "Shop 1", Nothing).ActivateGiftCard(scConnection, "Shop 1")
             Assert.Equal("Activate 33.00 - 33.00 Shop 1", LogOf(rgcVariable.GiftCardID))
         End Using
     End Sub

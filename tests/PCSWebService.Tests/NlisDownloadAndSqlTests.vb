@@ -36,6 +36,16 @@ Public Class NlisDownloadAndSqlTests
         Assert.Equal("M|2|T2|1|N/A", KnockingBoxRow("982000333"))
         Assert.Null(svc.CheckNLISExceptionsKnockingBox("982000444", "982000444", "M", 0, "T3", "clean"))
         Assert.Equal("M|0|T3|0| ", KnockingBoxRow("982000444"))
+        ' A listed tag is recorded as one without its stored RFID, with a null code, or with a
+        ' rule that has no instructions.
+        Assert.Equal({"Retain", "Call the vet"}, svc.CheckNLISExceptionsKnockingBox("982000222", Nothing, "F", 4, "T4", ""))
+        RunSql("DELETE FROM NLISExceptions WHERE fldNLISExceptionRFID = '982000555'; INSERT INTO NLISExceptions VALUES ('982000555', NULL, 'OB')")
+        Assert.Equal({"N/A", "N/A"}, svc.CheckNLISExceptionsKnockingBox("982000555", "982000555", "M", 2, "T5", ""))
+        Assert.Equal("M|2|T5|1|N/A", KnockingBoxRow("982000555"))
+        ListTag("982000666", "PN", "OB")
+        RunSql("DELETE FROM NLISTesting WHERE fldNLISTestingstatusCode = 'PN'; INSERT INTO NLISTesting VALUES ('PN', 'OB', 'Retain', NULL)")
+        Assert.Equal({"Retain", ""}, svc.CheckNLISExceptionsKnockingBox("982000666", "982000666", "M", 2, "T6", ""))
+        Assert.Equal("M|2|T6|1|Retain", KnockingBoxRow("982000666"))
     End Sub
 
     <Fact>

@@ -57,6 +57,8 @@ Public Class OrderTests
     <Fact>
     Public Sub InsertNewOrderWithDateFindsProductsByIDPluOrEAN()
         Dim lngRump As Long = InsertProduct("ORD-RUMP", 9300000000701, 8.5D, True)
+        ' A product without an EAN or a PLU does not stop orders for the others.
+        RunSql("DELETE FROM Product WHERE ProductDescription = 'No codes'; INSERT INTO Product (ProductDescription, ProductCost) VALUES ('No codes', 1)", True)
         PricingConfig("GP")
         Dim svc = NewService()
         For Each strColumn In {"ID", "PLU", "EAN"}
@@ -106,11 +108,18 @@ Public Class OrderTests
         dtLines.Rows.Add(1, 9300000000701L, "KG", "trim", 2D, 5.5D, True)
         dtLines.Rows.Add(2, 9300000000701L, "KG", "other order", 9D, 9D, True)
 
-        NewService().UploadNewMobileOrders(dsUpload)
+        Assert.True(CBool(NewService().UploadNewMobileOrders(dsUpload)))
 
         Dim lngOrder As Long = CLng(RunSql("SELECT MAX(OrderID) FROM Orders", True))
         Assert.Equal("MOB-1|Ring first|Van 2|33|14|2026-07-01 00:00:00.000|2026-07-02 00:00:00.000", RunSql("SELECT OrderNo || '|' || OrderInstructions || '|' || OrderNote || '|' || CompanyID || '|' || EmployeeID || '|' || OrderedDate || '|' || OrderCheckoutDate FROM Orders WHERE OrderID = " & lngOrder, True))
         Assert.Equal({lngRump & ":0.00x2/5.5kg/True/KG"}, OrderLines(lngOrder))
+        ' An order with a line that cannot be stored is not kept, and the upload says so.
+        dtOrders.Rows.Add(3, "", "MOB-3", "", 33, #7/1/2026#, #7/2/2026#)
+        dtLines.Rows.Add(3, 9300000000701L, "KG", "", 1D, 1D, True)
+        dtLines.Rows.Add(3, 9300000000701L, "KG", "", 1D, 1D, DBNull.Value)
+        dtOrders.Rows.RemoveAt(0)
+        Assert.False(CBool(NewService().UploadNewMobileOrders(dsUpload)))
+        Assert.Equal(0L, CLng(RunSql("SELECT COUNT(*) FROM Orders WHERE OrderNo = 'MOB-3'", True)))
     End Sub
 
     <Fact>
@@ -139,6 +148,7 @@ Public Class OrderTests
         svc.UploadFixedCustomerOrder(dsUpload, dteTomorrow)
         Assert.Equal(1L, CLng(RunSql("SELECT COUNT(*) FROM Orders WHERE CompanyID = 34", True)))
         Assert.Equal({lngRump & ":0.00x2/5kg/True/KG", lngMince & ":0.00x3/0kg/False/KG"}, OrderLines(lngOrder))
+        Assert.Equal("1,2", RunSql("SELECT MIN(OrderDetailsID) || ',' || MAX(OrderDetailsID) FROM OrdersDetails WHERE OrderID = " & lngOrder, True))
     End Sub
 
     <Fact>

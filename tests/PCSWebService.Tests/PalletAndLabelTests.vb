@@ -66,9 +66,9 @@ Public Class PalletAndLabelTests
         SetConfig("DefaultCustomerLabel", "/labels/customer.btw")
         SetConfig("DefaultCustomerLabelQTY", "4")
         SetConfig("DefaultCustomerLabelParameterName", "CustomerID")
-        Assert.Equal("/F=/labels/pallet.btw /P /S /MAX /C=2 /?PalletID=123", PrintLog(Sub() svc.PrintPalletLabel(123)))
-        Assert.Equal("/F=/labels/batch.btw /P /S /MAX /C=1 /?BatchID=45", PrintLog(Sub() svc.PrintBatchLabel(45)))
-        Assert.Equal("/F=/labels/customer.btw /P /S /MAX /C=4 /?CustomerID=6", PrintLog(Sub() svc.PrintCustomerLabel(6)))
+        Assert.Equal("/F=/labels/pallet.btw /P /S /MAX /C=2 /?PalletID=123", PrintLog(Sub() Assert.True(svc.PrintPalletLabel(123))))
+        Assert.Equal("/F=/labels/batch.btw /P /S /MAX /C=1 /?BatchID=45", PrintLog(Sub() Assert.True(svc.PrintBatchLabel(45))))
+        Assert.Equal("/F=/labels/customer.btw /P /S /MAX /C=4 /?CustomerID=6", PrintLog(Sub() Assert.True(svc.PrintCustomerLabel(6))))
     End Sub
 
     <Fact>
@@ -85,6 +85,12 @@ Public Class PalletAndLabelTests
         Assert.Equal("""Company"",""Address1"",""Address2"",""Contact"",""Note"",""QTY"",""OrderID""" & vbCrLf &
                      """Downs Butchery"", ""1 Main St"", ""Toowoomba QLD 4350"", ""Ann Lee"", ""Leave at door"", ""2"", """ & lngOrder & """, " & vbCrLf,
                      File.ReadAllText(Path.Combine(strFolder, "LabelCustomer.txt")))
+        ' An order that cannot be read prints nothing, rather than the last order's labels.
+        Dim strLog As String = Path.Combine(Path.GetTempPath(), "bartender-" & Guid.NewGuid().ToString("N") & ".log")
+        Environment.SetEnvironmentVariable("BARTENDER_PRINT_LOG", strLog)
+        NewService().SMSPrintCustomerOrderDetails(lngOrder + 1000, 2)
+        Thread.Sleep(500)
+        Assert.False(File.Exists(strLog))
     End Sub
 
 End Class

@@ -80,7 +80,15 @@ Public Class ProductSyncTests
         ' Mono is under the working directory, where test.sh makes its folder.
         Dim strStatusLog As String = Path.Combine(Environment.CurrentDirectory, "C:", "Web Service Log", "PCSWS_Log.txt")
         File.Delete(strStatusLog)
-        Dim astrLines As String() = svc.Sync_Products_Dataset(dsChanged).Split(vbTab)
+        ' A server whose culture writes decimals with a comma stores the same price.
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim astrLines As String()
+        Try
+            astrLines = svc.Sync_Products_Dataset(dsChanged).Split(vbTab)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
         Assert.Equal(astrLines, File.ReadAllLines(strStatusLog))
         Assert.EndsWith(",SYNC-3,,,,Sync Successfully", astrLines(0))
         ' A row without a PLU is reported, with the error text, and not stored.

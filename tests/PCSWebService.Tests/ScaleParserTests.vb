@@ -71,6 +71,21 @@ Public Class ScaleParserTests
         Assert.Equal(-12.3F, svc.FindAveryBerkelTareWeight("TARE -   12.3  kg " & vbCrLf))
         ' The marker too near the start leaves no room for the weight.
         Assert.Equal(0F, svc.FindAveryBerkelTareWeight("1.0 kg " & vbCrLf))
+        ' A lone start of text with no whole frame after it ends the search.
+        Dim strNoFrame As String = STX & New String("x"c, 40)
+        Dim tskNoFrame = Threading.Tasks.Task.Run(Function() svc.FindSastekWeight(strNoFrame) & "|" & svc.FindSastekTareWeight(strNoFrame) & "|" & svc.FindToledoTareWeight(strNoFrame))
+        Assert.True(tskNoFrame.Wait(5000))
+        Assert.Equal("N0.0 KG|0|0", tskNoFrame.Result)
+    End Sub
+
+    <Fact>
+    Public Sub CustomScaleGivesNoLabelForANegativeOrTooHeavyWeight()
+        SetConfig("BoningRoomScaleMaxWeight", "100")
+        mdlPlantControlSystemMSA.htAppConfig = mdlPlantControlSystemMSA.GetApplicationConfigHashTable()
+        Dim svc = NewService()
+        Assert.Equal("N95.500 KG", svc.FindCustomScaleWeight(CR & LF & "+    95.5 kg" & CR & LF))
+        Assert.Equal("", svc.FindCustomScaleWeight(CR & LF & "-    12.5 kg" & CR & LF))
+        Assert.Equal("", svc.FindCustomScaleWeight(CR & LF & "+   120.0 kg" & CR & LF))
     End Sub
 
     <Fact>
