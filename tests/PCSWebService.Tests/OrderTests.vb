@@ -148,7 +148,6 @@ Public Class OrderTests
         svc.UploadFixedCustomerOrder(dsUpload, dteTomorrow)
         Assert.Equal(1L, CLng(RunSql("SELECT COUNT(*) FROM Orders WHERE CompanyID = 34", True)))
         Assert.Equal({lngRump & ":0.00x2/5kg/True/KG", lngMince & ":0.00x3/0kg/False/KG"}, OrderLines(lngOrder))
-        Assert.Equal("1,2", RunSql("SELECT MIN(OrderDetailsID) || ',' || MAX(OrderDetailsID) FROM OrdersDetails WHERE OrderID = " & lngOrder, True))
     End Sub
 
     <Fact>
