@@ -1086,11 +1086,7 @@ Public Class clsMSA
                         If (_tmpMaxDayStar = _0DayStar) Then
                             _tmpCutCookStarWBResultMin = _0DayStar * 100
                         Else
-                            If (_tmpMaxDayStar = 3) Then
-                                _tmpCutCookStarWBResultMin = 1 * 100 - (_CrossOverDay + 1)
-                            Else
-                                _tmpCutCookStarWBResultMin = _tmpMaxDayStar * 100 - (_CrossOverDay + 1)
-                            End If
+                            _tmpCutCookStarWBResultMin = If(_tmpMaxDayStar = 3, 1, _tmpMaxDayStar) * 100 - (_CrossOverDay + 1)
                         End If
                     End If
 
