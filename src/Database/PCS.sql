@@ -437,7 +437,7 @@ CREATE TABLE [MSAMasterTestFile] (
     BoningGroup varchar(5) NULL
 )
 GO
--- Called by InsertBoningRoomTransaction in PCSWebServices.3.asmx.vb: saves one carton and
+-- Called by InsertBoningRoomTransaction in PCSWebServices.ProcessingAndDownloads.vb: saves one carton and
 -- returns its new fldTransactionID.
 CREATE PROCEDURE InsertBoningRoomTransaction
     @strProductCode varchar(15),
