@@ -151,9 +151,9 @@ Partial Public Class PCSWebServices
             End If
 
             If Not blnNewOrder Then
-                UpdateFixedCustomerOrdeDetails(ds, lngSMSOrderID)
+                UpdateFixedCustomerOrderDetails(ds, lngSMSOrderID)
             Else
-                InsertFixedCustomerOrdeDetails(ds, lngSMSOrderID)
+                InsertFixedCustomerOrderDetails(ds, lngSMSOrderID)
             End If
         Catch ex As Exception
             'log error
@@ -219,7 +219,7 @@ Partial Public Class PCSWebServices
             Logging.LogException(ex, "InsertNewSMSOrder")
         End Try
     End Function
-    Private Sub UpdateFixedCustomerOrdeDetails(ByVal ds As System.Data.DataSet, ByVal lngOrderID As Long)
+    Private Sub UpdateFixedCustomerOrderDetails(ByVal ds As System.Data.DataSet, ByVal lngOrderID As Long)
         Dim strSQL As String
         Dim row As DataRow
         Dim intOrderDetailsCount As Integer
@@ -254,15 +254,15 @@ Partial Public Class PCSWebServices
                         New SqlParameter("@Weight", row("Weight")))
                 Catch ex As Exception
                     'log error
-                    Logging.LogException(ex, "UpdateFixedCustomerOrdeDetails")
+                    Logging.LogException(ex, "UpdateFixedCustomerOrderDetails")
                 End Try
             Next
         Catch ex As Exception
             'log error
-            Logging.LogException(ex, "UpdateFixedCustomerOrdeDetails")
+            Logging.LogException(ex, "UpdateFixedCustomerOrderDetails")
         End Try
     End Sub
-    Private Sub InsertFixedCustomerOrdeDetails(ByVal ds As System.Data.DataSet, ByVal lngOrderID As Long)
+    Private Sub InsertFixedCustomerOrderDetails(ByVal ds As System.Data.DataSet, ByVal lngOrderID As Long)
         Dim strSQL As String
         Dim row As DataRow
         Dim intOrderDetailsCount As Integer
@@ -288,12 +288,12 @@ Partial Public Class PCSWebServices
                         New SqlParameter("@Weight", row("Weight")))
                 Catch ex As Exception
                     'log error
-                    Logging.LogException(ex, "InsertFixedCustomerOrdeDetails")
+                    Logging.LogException(ex, "InsertFixedCustomerOrderDetails")
                 End Try
             Next
         Catch ex As Exception
             'log error
-            Logging.LogException(ex, "InsertFixedCustomerOrdeDetails")
+            Logging.LogException(ex, "InsertFixedCustomerOrderDetails")
         End Try
     End Sub
 

@@ -143,11 +143,11 @@ Partial Public Class PCSWebServices
     ''' <summary>
     ''' Insert Cypher, add a row into Cypher Table
     ''' </summary>
-    Private Sub Cypher_Insert(ByVal scConnection As SqlConnection, ByVal strCyhperType As String)
+    Private Sub Cypher_Insert(ByVal scConnection As SqlConnection, ByVal strCypherType As String)
         Try
             Dim strSQL As String
             strSQL = "INSERT INTO [Cypher] ([CyhperType]) VALUES (@CyhperType)"
-            SqlHelper.ExecuteNonQuery(scConnection, CommandType.Text, strSQL, New SqlParameter("@CyhperType", strCyhperType))
+            SqlHelper.ExecuteNonQuery(scConnection, CommandType.Text, strSQL, New SqlParameter("@CyhperType", strCypherType))
         Catch ex As Exception
             LogException(ex, "Cypher_Insert")
             Dim tmpErr As Integer = Err.Number
@@ -155,36 +155,36 @@ Partial Public Class PCSWebServices
         End Try
     End Sub
     ''' <summary>
-    ''' Get Cyhper Type By Cyhper Type. If Cyhper Type is not found, insert into DB and return new Cyhper Type
+    ''' Get Cypher Type By Cypher Type. If Cypher Type is not found, insert into DB and return new Cypher Type
     ''' </summary>
-    ''' <param name="strCyhperType">Cyhper Type</param>
-    ''' <returns>Cyhper Type as passed in; if it is not found it is inserted first</returns>
-    Private Function GetCyhperType(ByVal SQLConnection As SqlConnection, ByVal strCyhperType As String) As String
+    ''' <param name="strCypherType">Cypher Type</param>
+    ''' <returns>Cypher Type as passed in; if it is not found it is inserted first</returns>
+    Private Function GetCypherType(ByVal SQLConnection As SqlConnection, ByVal strCypherType As String) As String
         Dim strSQL As String
-        Dim tmpCyhperType As String = "***"
+        Dim tmpCypherType As String = "***"
         Try
             ' LIKE matching means % and _ in the input act as wildcards here as well.
             strSQL = "SELECT CyhperType FROM Cypher WHERE (CyhperType LIKE @CyhperType)"
-            Dim dtSQLData As SqlDataReader = SqlHelper.ExecuteReader(SQLConnection, CommandType.Text, strSQL, New SqlParameter("@CyhperType", strCyhperType))
+            Dim dtSQLData As SqlDataReader = SqlHelper.ExecuteReader(SQLConnection, CommandType.Text, strSQL, New SqlParameter("@CyhperType", strCypherType))
             While dtSQLData.Read
-                tmpCyhperType = dtSQLData(0)
+                tmpCypherType = dtSQLData(0)
             End While
             ' Closed before Cypher_Insert runs, since the connection allows only one open reader
             ' without MARS.
             dtSQLData.Close()
-            If tmpCyhperType = "***" Then
+            If tmpCypherType = "***" Then
                 ' A failed insert throws, so no product is stored with a cypher type that does
                 ' not exist.
-                Cypher_Insert(SQLConnection, strCyhperType)
+                Cypher_Insert(SQLConnection, strCypherType)
 
             End If
         Catch ex As Exception
-            LogException(ex, "GetCyhperType")
+            LogException(ex, "GetCypherType")
             Throw
         End Try
         ' Always returns the value passed in, never the stored spelling, even when LIKE matched a
         ' row that differs from it.
-        Return strCyhperType
+        Return strCypherType
     End Function
 
 #End Region
@@ -287,7 +287,7 @@ Partial Public Class PCSWebServices
             Dim blnProductWeightBased As Boolean
             Dim lngProductEANBarcode As Long
             Dim spICompanyTypeID As Int16
-            Dim strCyhperType As String
+            Dim strCypherType As String
 
             Dim tmpAccountingCode As String
             Dim chkProductTax As Boolean
@@ -396,7 +396,7 @@ Partial Public Class PCSWebServices
             spIProductGroupID = If(drData("ProductGroupDescription") Is DBNull.Value, CInt(GetProductGroupID(SQLConnection, "N/A")), CInt(GetProductGroupID(SQLConnection, CType(drData("ProductGroupDescription"), String))))
             ' The value returned is the input itself, so a DBNull CyhperType fails the conversion
             ' to String and the row errors.
-            strCyhperType = GetCyhperType(SQLConnection, drData("CyhperType"))
+            strCypherType = GetCypherType(SQLConnection, drData("CyhperType"))
             ' CShort throws for a code outside -32768..32767, which turns the row into an error
             ' line.
             spISpecieCode = If(drData("SpecieDescription") Is DBNull.Value, CShort(GetSpecieCode(SQLConnection, "N/A")), CShort(GetSpecieCode(SQLConnection, CType(drData("SpecieDescription"), String))))
@@ -407,7 +407,7 @@ Partial Public Class PCSWebServices
             Dim sqlParameters As SqlParameter() = { _
                 New SqlParameter("@ProductPLUCode", strProductPLU), _
                 New SqlParameter("@ProductDescription", strProductDescription), _
-                New SqlParameter("@CyhperType", strCyhperType), _
+                New SqlParameter("@CyhperType", strCypherType), _
                 New SqlParameter("@ProductAccountingCode", tmpAccountingCode), _
                 New SqlParameter("@ProductTypeOrder", strProductTypeOrder), _
                 New SqlParameter("@ProductCustomText2", spIProductCustomText2), _

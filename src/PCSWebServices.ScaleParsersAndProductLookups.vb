@@ -22,7 +22,7 @@ Imports PCSComUtils.DataAccess.DAAccessor
 Partial Public Class PCSWebServices
     Inherits System.Web.Services.WebService
 
-#Region " Find Barcode "
+#Region " Find Weight "
 
 
     ''' <summary>
@@ -138,19 +138,19 @@ Partial Public Class PCSWebServices
 
             ' Keeps only word characters, '.', '@' and '-'. The loop below then keeps only digits,
             ' '.' and '-', so "+   9,537.0 kg" becomes "9537.0" and "-   2.5 kg" becomes "-2.5".
-            Dim testName As String = System.Text.RegularExpressions.Regex.Replace(strWeightTemp, "[^\w\.@-]", "")
+            Dim strWeightText As String = System.Text.RegularExpressions.Regex.Replace(strWeightTemp, "[^\w\.@-]", "")
 
-            Dim testName_Trim As String = testName.Trim()
+            Dim strWeightTextTrim As String = strWeightText.Trim()
 
             lblWeight = ""
 
-            For i = 1 To testName_Trim.Length
-                If IsNumeric(Mid(testName_Trim, i, 1)) Then
+            For i = 1 To strWeightTextTrim.Length
+                If IsNumeric(Mid(strWeightTextTrim, i, 1)) Then
 
-                    lblWeight = lblWeight + Mid(testName_Trim, i, 1)
+                    lblWeight = lblWeight + Mid(strWeightTextTrim, i, 1)
 
-                ElseIf (Mid(testName_Trim, i, 1) = ".") Or (Mid(testName_Trim, i, 1) = "-") Then
-                    lblWeight = lblWeight + Mid(testName_Trim, i, 1)
+                ElseIf (Mid(strWeightTextTrim, i, 1) = ".") Or (Mid(strWeightTextTrim, i, 1) = "-") Then
+                    lblWeight = lblWeight + Mid(strWeightTextTrim, i, 1)
                 End If
             Next
 

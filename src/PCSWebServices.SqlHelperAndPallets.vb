@@ -46,26 +46,26 @@ Partial Public Class PCSWebServices
 
                 ' pull valid products, along with weight-based and cost data
                 strSQL = "SELECT [ProductID], [ProductWeightBased], [ProductCost] FROM [Product]"
-                Using sqlcmgBSMS As New SqlCommand(strSQL, sqlBSMS)
-                    Using noddySet As SqlDataReader = sqlcmgBSMS.ExecuteReader
-                        While noddySet.Read()
-                            If noddySet.IsDBNull(2) = False Then
-                                If dctValidProducts.ContainsKey(noddySet(0)) = True Then
-                                    dctValidProducts(noddySet(0)) = noddySet(1)
-                                    dctProductCosts(noddySet(0)) = noddySet(2)
+                Using sqlcmdBSMS As New SqlCommand(strSQL, sqlBSMS)
+                    Using drdBSMS As SqlDataReader = sqlcmdBSMS.ExecuteReader
+                        While drdBSMS.Read()
+                            If drdBSMS.IsDBNull(2) = False Then
+                                If dctValidProducts.ContainsKey(drdBSMS(0)) = True Then
+                                    dctValidProducts(drdBSMS(0)) = drdBSMS(1)
+                                    dctProductCosts(drdBSMS(0)) = drdBSMS(2)
                                 Else
-                                    dctValidProducts.Add(noddySet(0), noddySet(1))
-                                    dctProductCosts.Add(noddySet(0), noddySet(2))
+                                    dctValidProducts.Add(drdBSMS(0), drdBSMS(1))
+                                    dctProductCosts.Add(drdBSMS(0), drdBSMS(2))
                                 End If
                             End If
                         End While
-                        noddySet.Close()
+                        drdBSMS.Close()
                     End Using
                 End Using
                 ' pull PLU codes
                 strSQL = "SELECT [ProductEANBarcode], [ProductPLUCode], [ProductID] FROM [Product]"
-                Using sqlcmgBSMS As New SqlCommand(strSQL, sqlBSMS)
-                    Using drdBSMS As SqlDataReader = sqlcmgBSMS.ExecuteReader
+                Using sqlcmdBSMS As New SqlCommand(strSQL, sqlBSMS)
+                    Using drdBSMS As SqlDataReader = sqlcmdBSMS.ExecuteReader
                         While drdBSMS.Read()
                             ' A product without an EAN or a PLU is not listed under it.
                             If drdBSMS.IsDBNull(0) = False Then

@@ -61,10 +61,10 @@ Public Class clsMSA
 
         Dim dsTransactions As DataSet
         Dim strSQL As String
-        Dim IsValid As Boolean
+        Dim blnOutOfRange As Boolean
         Dim ds As DataSet
         Dim row As DataRow
-        Dim _vApplied As Integer = 0
+        Dim intAppliedBoningGroup As Integer = 0
         Dim ConnectionString As String = My.Settings.ConnectionString
 
         Dim SqlConnection As SqlConnection = New SqlConnection(ConnectionString)
@@ -72,7 +72,7 @@ Public Class clsMSA
             SqlConnection.Open()
 
             intReturnBoningGroup = GetMaxGroupID(SqlConnection)
-            _vApplied = intReturnBoningGroup
+            intAppliedBoningGroup = intReturnBoningGroup
 
             dsTransactions = clsPcsKill.GetDataSet(SqlConnection, lngKillNumber)
 
@@ -90,41 +90,40 @@ Public Class clsMSA
                 If Not IsDBNull(dsTransactions.Tables(0).Rows(0).Item(0)) Then
 
                     For Each row In ds.Tables(0).Rows
-                        ' IsValid set to True means a range failed, so only a group with every
-                        ' range met is taken. Meat colour is compared by its first character as a
-                        ' number, e.g. "2B" → 2.
+                        ' Only a group with every range met is taken. Meat colour is compared by its
+                        ' first character as a number, e.g. "2B" → 2.
                         If Not (CInt(Left(dsTransactions.Tables(0).Rows(0).Item("fldMSAMeatColour"), 1)) >= row("fldMSABoningGroupMCMin") And CInt(Left(dsTransactions.Tables(0).Rows(0).Item("fldMSAMeatColour"), 1)) <= row("fldMSABoningGroupMCMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSAFatColour") >= row("fldMSABoningGroupFCMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSAFatColour") <= row("fldMSABoningGroupFCMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSAPHU") >= row("fldMSABoningGroupPHMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSAPHU") <= row("fldMSABoningGroupPHMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSARibFat") >= row("fldMSABoningGroupRFTMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSARibFat") <= row("fldMSABoningGroupRFTMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         ' The ossification minimum is exclusive, while every other minimum is
                         ' inclusive.
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSAOSS") > row("fldMSABoningGroupOSSMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSAOSS") <= row("fldMSABoningGroupOSSMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldKillWeight") >= row("fldMSABoningGroupMinWeight") And dsTransactions.Tables(0).Rows(0).Item("fldKillWeight") <= row("fldMSABoningGroupMaxWeight")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSAEMA") >= row("fldMSABoningGroupEMAMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSAEMA") <= row("fldMSABoningGroupEMAMAx")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
                         If Not (dsTransactions.Tables(0).Rows(0).Item("fldMSALoinTemp") >= row("fldMSABoningGroupLoinTempMin") And dsTransactions.Tables(0).Rows(0).Item("fldMSALoinTemp") <= row("fldMSABoningGroupLoinTempMax")) Then
-                            IsValid = True
+                            blnOutOfRange = True
                         End If
-                        If IsValid = False Then
-                            _vApplied = row("fldMSABoningGroupID")
+                        If blnOutOfRange = False Then
+                            intAppliedBoningGroup = row("fldMSABoningGroupID")
                             Exit For
                         Else
-                            ' Resets IsValid so the next group is judged on its own ranges.
-                            IsValid = False
+                            ' Resets blnOutOfRange so the next group is judged on its own ranges.
+                            blnOutOfRange = False
                         End If
                     Next
 
@@ -132,12 +131,12 @@ Public Class clsMSA
 
             End If 'Tables(0).Rows.count > 0
 
-            ' Equivalent to taking the larger of _vApplied and intBoningGroup.
-            If _vApplied > intBoningGroup Then
-                intReturnBoningGroup = _vApplied
-            ElseIf _vApplied = intBoningGroup Then
+            ' Equivalent to taking the larger of intAppliedBoningGroup and intBoningGroup.
+            If intAppliedBoningGroup > intBoningGroup Then
+                intReturnBoningGroup = intAppliedBoningGroup
+            ElseIf intAppliedBoningGroup = intBoningGroup Then
                 intReturnBoningGroup = intBoningGroup
-            ElseIf _vApplied < intBoningGroup Then
+            ElseIf intAppliedBoningGroup < intBoningGroup Then
                 intReturnBoningGroup = intBoningGroup
             End If
 
@@ -395,13 +394,13 @@ Public Class clsMSA
                 strSQL = "UPDATE [KILL] SET fldMSAGradeCode = @fldMSAGradeCode WHERE ([KILL].fldKillNumber = @fldKillNumber)"
             Else
                 'Append Grade Code
-                Dim intOldGrageCode As Integer = GetGradeCode(SQLConnection, lngKillNumber)
+                Dim intOldGradeCode As Integer = GetGradeCode(SQLConnection, lngKillNumber)
                 ' A code whose digits already appear in the stored value is not appended again, so
                 ' regrading does not grow the number.
-                If InStr(intOldGrageCode.ToString, intGradeCode.ToString) <= 0 Then
+                If InStr(intOldGradeCode.ToString, intGradeCode.ToString) <= 0 Then
                     ' Values are inlined here, so the parameters added below apply only to the
                     ' code 0 statement.
-                    strSQL = "UPDATE [KILL] SET fldMSAGradeCode = " & CInt(intOldGrageCode.ToString & intGradeCode.ToString) & " WHERE ([KILL].fldKillNumber = " & lngKillNumber & ")"
+                    strSQL = "UPDATE [KILL] SET fldMSAGradeCode = " & CInt(intOldGradeCode.ToString & intGradeCode.ToString) & " WHERE ([KILL].fldKillNumber = " & lngKillNumber & ")"
                 End If
             End If
 
@@ -961,7 +960,7 @@ Public Class clsMSA
         Dim dblApplied As Decimal
         Dim dblCalcResult As Decimal
         Dim blnPassed As Boolean
-        Dim _vApplied As Integer
+        Dim intAppliedBoningGroup As Integer
         Dim strID() As String
         Dim DRRApplied() As DataRow
         Dim Found As Boolean
@@ -1146,12 +1145,12 @@ Public Class clsMSA
 
             DSApplied = clsPCSMSABoningData.GetDataSetLikeSort("fldMSABoningGroupID, fldMSAMuscleCode", New SqlParameter("@fldMSABoningDataMuscleActive", True))
             For i = 0 To strID.Length - 1
-                _vApplied = strID(i)
+                intAppliedBoningGroup = strID(i)
 
                 blnPassed = True
                 ' The check reads the rows just built in DS rather than the server table, so it
                 ' does not depend on the bulk copy succeeding.
-                DRR = DS.Tables(0).Select("(fldKillNumber = " & lngKillNumber & ") And (MSACalcGradeMethod = " & _vApplied & ")")
+                DRR = DS.Tables(0).Select("(fldKillNumber = " & lngKillNumber & ") And (MSACalcGradeMethod = " & intAppliedBoningGroup & ")")
 
                 'Loop through each cut/cook for this kill to determine if the body
                 'is gradeable
@@ -1169,7 +1168,7 @@ Public Class clsMSA
                     ' A cut/cook is compared only when exactly one active template row matches
                     ' both the cut and this grade method. No match, or several, skips it.
                     DRRApplied = DSApplied.Tables(0).Select("(fldMSAMuscleCode LIKE '" & strCut & "')" & _
-                                " And (fldMSABoningGroupID = " & _vApplied & ")")
+                                " And (fldMSABoningGroupID = " & intAppliedBoningGroup & ")")
                     If DRRApplied.Length = 1 Then
                         'check to see if column template exists
                         'if not we don't compare
@@ -1209,7 +1208,7 @@ Public Class clsMSA
                     Exit For
                 Else
                     If i = strID.Length - 1 Then
-                        _vApplied = 99
+                        intAppliedBoningGroup = 99
                     End If
                 End If
             Next
@@ -1218,7 +1217,7 @@ Public Class clsMSA
             Logging.LogException(ex, "MSACutCookGrading")
         End Try
         ' After an exception this returns the group reached so far, or 0 if none was set.
-        Return _vApplied
+        Return intAppliedBoningGroup
     End Function
 
 #End Region

@@ -156,7 +156,7 @@ Module mdlPlantControlSystemMSA
     ''' <summary>
     ''' Booleans are stored as 1 or 0. A Nothing hung method is stored as an empty string.
     ''' </summary>
-    Public Function UpdaeLotMSAData(lngLotID As Long, blnSaleyard As Boolean, intBreedPerc As Integer,
+    Public Function UpdateLotMSAData(lngLotID As Long, blnSaleyard As Boolean, intBreedPerc As Integer,
                                     blnHGPStatus As Boolean, blnRinseFlush As Boolean, blnMilkFedVealer As Boolean, strHungMethod As String) As Boolean
 
         Dim strConnectionString As String
@@ -178,11 +178,11 @@ Module mdlPlantControlSystemMSA
             ' Run Update Query against LOT table.
             SqlHelper.ExecuteNonQuery(strConnectionString, CommandType.Text, strSQL,
                                       New SqlParameter("@HungMethod", If(strHungMethod, "")))
-            UpdaeLotMSAData = True
+            UpdateLotMSAData = True
 
         Catch ex As Exception
             ' Return Error
-            LogException(ex, "UpdaeLotMSAData")
+            LogException(ex, "UpdateLotMSAData")
             Dim lngLastError As Integer = Err.Number
         End Try
 
@@ -337,13 +337,13 @@ Module mdlPlantControlSystemMSA
             SaveMSABoningDataForGrading(lngKillNumber)
 
             ' Create the shell object
-            Dim MyObject As Object = CreateObject("WScript.Shell")
+            Dim objShell As Object = CreateObject("WScript.Shell")
 
             ' Set the value for command
             Dim command As String = "C:\Inetpub\wwwroot\PlantControlSystemWebForms\MSA\MSAGraderV2.exe InputFile.csv"
 
             ' Run the command
-            Dim dblResult As Double = MyObject.Run(command, vbMinimizedNoFocus, True)
+            Dim dblResult As Double = objShell.Run(command, vbMinimizedNoFocus, True)
 
             ' Get the boning group from hot results file.
             ExecuteMSAGrader = GetMSABoningGroupfromOutputHotFile(0)
