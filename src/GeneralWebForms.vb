@@ -25,11 +25,10 @@ Module mdlGeneralBartender
             Dim strFullCommand As String
             ' The program path is quoted so that spaces in it survive, and the command text is
             ' appended after it.
-            strFullCommand = CType("""" & strServerPath & """ " & strCommand, String)
-            Dim dblResult As Double
+            strFullCommand = """" & strServerPath & """ " & strCommand
             ' Run does not wait for the process by default, so this returns before printing
             ' finishes. The window starts minimized without taking focus.
-            dblResult = objShell.Run(strFullCommand, vbMinimizedNoFocus)
+            objShell.Run(strFullCommand, vbMinimizedNoFocus)
             SendCommandsToBartender = True
         Catch ex As Exception
             ' Errors are logged, not rethrown; callers see a failure as False.
@@ -74,8 +73,6 @@ Module mdlGeneralBartender
 
     Public Function BarTenderPrintLabelWithQueryPrompt(ByVal strFileName As String, ByVal intQty As Integer, ByVal strPromptName As String, ByVal strPromptValue As String)
         Try
-            Dim thisExe As System.Reflection.Assembly
-            thisExe = System.Reflection.Assembly.GetExecutingAssembly()
             ' The prompt name is passed unquoted, so a quote, space, tab or line break would split
             ' or corrupt the command line.
             If strPromptName IsNot Nothing AndAlso strPromptName.IndexOfAny(New Char() {""""c, " "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}) >= 0 Then

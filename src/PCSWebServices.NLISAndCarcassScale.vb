@@ -36,7 +36,6 @@ Partial Public Class PCSWebServices
             If arr Is Nothing Then
 
                 Dim sqlStr As String
-                sqlStr = ""
 
                 ' The timestamp is the web server's local time, formatted with a 12-hour clock and
                 ' AM/PM, and parsed by SQL Server with CONVERT style 102. Dentition goes into the
@@ -64,7 +63,6 @@ Partial Public Class PCSWebServices
                 Dim arrActionInstruction As String() = ExtractActionAndInstruction(arr(0), arr(1))
 
                 Dim sqlStr As String
-                sqlStr = ""
 
                 sqlStr = "INSERT INTO KNOCKINGBOX " &
                     "(fldKnockingBoxRFID,fldKnockingBoxSex,fldKnockingBoxDentition, " &
@@ -609,7 +607,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strTemp) Then
                 sngWeight = CSng(Trim(strTemp))
             Else
-                sngWeight = CSng("0")
+                sngWeight = 0
             End If
             If sngWeight >= 0 Then
                 strWeight = "N" & Format(sngWeight, "###0.000") & " KG"

@@ -65,7 +65,7 @@ Partial Public Class PCSWebServices
 
             Dim RC = SqlHelper.ExecuteScalar(cn, "InsertBoningRoomTransaction", ProductCode, ProductEAN, GradeCode, Fresh, PackageCode, dteDT, Offset, BestBeforeDate, Pieces, Weight, Export, [Operator], UseBrand)
             cn.Close()
-            Return CType(RC, Long)
+            Return RC
         Catch ex As Exception
             LogException(ex, "InsertBoningRoomTransaction")
         End Try
@@ -228,8 +228,7 @@ Partial Public Class PCSWebServices
     Public Function GetProductDate(strProductCode As String) As DataSet
         LogAccess("GetProductDate")
         Try
-            Dim ds As DataSet = ReturnSQLDatabaseTableDataset("SELECT * FROM PRODUCT WHERE (fldProductCode = '" & Replace(strProductCode, "'", "''") & "')")
-            Return ds
+            Return ReturnSQLDatabaseTableDataset("SELECT * FROM PRODUCT WHERE (fldProductCode = '" & Replace(strProductCode, "'", "''") & "')")
         Catch ex As Exception
             LogException(ex, "GetProductDate")
         End Try

@@ -150,7 +150,6 @@ Partial Public Class PCSWebServices
             SqlHelper.ExecuteNonQuery(scConnection, CommandType.Text, strSQL, New SqlParameter("@CyhperType", strCypherType))
         Catch ex As Exception
             LogException(ex, "Cypher_Insert")
-            Dim tmpErr As Integer = Err.Number
             Throw
         End Try
     End Sub

@@ -42,7 +42,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -140,17 +140,15 @@ Partial Public Class PCSWebServices
             ' '.' and '-', so "+   9,537.0 kg" becomes "9537.0" and "-   2.5 kg" becomes "-2.5".
             Dim strWeightText As String = System.Text.RegularExpressions.Regex.Replace(strWeightTemp, "[^\w\.@-]", "")
 
-            Dim strWeightTextTrim As String = strWeightText.Trim()
-
             lblWeight = ""
 
-            For i = 1 To strWeightTextTrim.Length
-                If IsNumeric(Mid(strWeightTextTrim, i, 1)) Then
+            For i = 1 To strWeightText.Length
+                If IsNumeric(Mid(strWeightText, i, 1)) Then
 
-                    lblWeight = lblWeight + Mid(strWeightTextTrim, i, 1)
+                    lblWeight = lblWeight + Mid(strWeightText, i, 1)
 
-                ElseIf (Mid(strWeightTextTrim, i, 1) = ".") Or (Mid(strWeightTextTrim, i, 1) = "-") Then
-                    lblWeight = lblWeight + Mid(strWeightTextTrim, i, 1)
+                ElseIf (Mid(strWeightText, i, 1) = ".") Or (Mid(strWeightText, i, 1) = "-") Then
+                    lblWeight = lblWeight + Mid(strWeightText, i, 1)
                 End If
             Next
 
@@ -164,7 +162,7 @@ Partial Public Class PCSWebServices
 
             Else
 
-                fWeight = CSng("0")
+                fWeight = 0
 
             End If
 
@@ -207,7 +205,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -239,7 +237,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -270,7 +268,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -302,7 +300,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -333,7 +331,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then
@@ -364,7 +362,7 @@ Partial Public Class PCSWebServices
             If IsNumeric(strWeight) Then
                 fWeight = CSng(Trim(strWeight))
             Else
-                fWeight = CSng("0")
+                fWeight = 0
             End If
 
             If fWeight >= 0 Then

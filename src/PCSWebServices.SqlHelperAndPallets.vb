@@ -228,19 +228,16 @@ Partial Public Class PCSWebServices
     ByVal ds As DataSet, _
     ByVal TableName As Object) As Boolean
         LogAccess("UpdateDataSet")
-        Dim conn As New SqlConnection(My.Settings.ConnectionString)
         Dim result As Boolean = False
 
         If TypeOf TableName Is Int32 Then
-            Dim tableIndex As Int32 = CInt(TableName)
-            Dim tbl As DataTable = ds.Tables(tableIndex)
+            Dim tbl As DataTable = ds.Tables(CInt(TableName))
             result = DAHandler.SubmitChanges(tbl, My.Settings.ConnectionString, updateCommandName, insertCommandName, deleteCommandName)
         End If
 
         If TypeOf TableName Is [String] Then
             Dim tbl As DataTable = ds.Tables(TableName)
-            Dim ret_val As Boolean = DAHandler.SubmitChanges(tbl, My.Settings.ConnectionString, updateCommandName, insertCommandName, deleteCommandName)
-            result = ret_val
+            result = DAHandler.SubmitChanges(tbl, My.Settings.ConnectionString, updateCommandName, insertCommandName, deleteCommandName)
         End If
 
         Return result

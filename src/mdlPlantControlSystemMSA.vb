@@ -149,7 +149,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "VerifyLotDataForCarcassLotData")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -183,7 +182,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "UpdateLotMSAData")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -228,7 +226,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "UpdateKillMSAData")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -257,7 +254,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetKillLotID")
-            Dim lngLastError As Integer = Err.Number
         Finally
             If datMSACarcassData IsNot Nothing Then datMSACarcassData.Dispose()
         End Try
@@ -289,7 +285,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetKillGradeCode")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datMSACarcassData.Dispose()
         End Try
@@ -320,7 +315,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetKillFate")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datMSACarcassData.Dispose()
         End Try
@@ -343,7 +337,7 @@ Module mdlPlantControlSystemMSA
             Dim command As String = "C:\Inetpub\wwwroot\PlantControlSystemWebForms\MSA\MSAGraderV2.exe InputFile.csv"
 
             ' Run the command
-            Dim dblResult As Double = objShell.Run(command, vbMinimizedNoFocus, True)
+            objShell.Run(command, vbMinimizedNoFocus, True)
 
             ' Get the boning group from hot results file.
             ExecuteMSAGrader = GetMSABoningGroupfromOutputHotFile(0)
@@ -351,7 +345,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "ExecuteMSAGrader")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -470,7 +463,6 @@ Module mdlPlantControlSystemMSA
             ' Return Error
             LogException(ex, "SaveMSABoningDataForGrading")
             If objConnection.State = ConnectionState.Open Then objConnection.Close()
-            Dim lngLastError As Integer = Err.Number
             ' The caller must not grade a previous kill's input file.
             Throw
 
@@ -536,7 +528,6 @@ Module mdlPlantControlSystemMSA
             ' Return Error
             LogException(ex, "GetMSABoningGroupfromOutputHotFile")
             If objConnection.State = ConnectionState.Open Then objConnection.Close()
-            Dim lngLastError As Integer = Err.Number
 
         End Try
 
@@ -582,7 +573,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "ConvertDataTableToHashTable")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
 
@@ -610,7 +600,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetProducerMSALicenseNo")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datData.Dispose()
         End Try
@@ -639,7 +628,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetMSAGraderCode")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datData.Dispose()
         End Try
@@ -667,7 +655,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetLotProducerID")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datMSACarcassData.Dispose()
         End Try
@@ -779,7 +766,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "MSAGrade")
-            Dim lngLastError As Integer = Err.Number
         End Try
     End Function
     Public Function GetKillBoningGroup(lngKillNumber As Long) As String
@@ -805,7 +791,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetKillBoningGroup")
-            Dim lngLastError As Integer = Err.Number
         Finally
             datBoningGroup.Dispose()
         End Try
@@ -853,7 +838,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "GetCompanySpecBoningGroup")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
 
@@ -885,7 +869,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "CheckKillLotTenderStretch")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -1480,7 +1463,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "MSAGradeBasedOnValues")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Function
@@ -1539,7 +1521,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "CalculateBoningGroup")
-            Dim lngLastError As Integer = Err.Number
         End Try
 
         ' Return integer as boning group.
@@ -1747,7 +1728,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "CheckMuscleGrade")
-            Dim lngLastError As Integer = Err.Number
 
         Finally
             datMSABoningData.Dispose()
@@ -1817,7 +1797,6 @@ Module mdlPlantControlSystemMSA
             LogException(ex, "WriteCSV")
             If objFile IsNot Nothing Then objFile.Close()
 
-            Dim lngLastError As Integer = Err.Number
 
         End Try
 
@@ -1864,7 +1843,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             LogException(ex, "ConvertTableToCSVString")
 
-            Dim lngLastError As Integer = Err.Number
 
         End Try
 
@@ -1899,7 +1877,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             LogException(ex, "CreateGradingHeader")
 
-            Dim lngLastError As Integer = Err.Number
 
         End Try
     End Function
@@ -1959,7 +1936,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             LogException(ex, "ConvertMuscleScoreToHashTable")
 
-            Dim lngLastError As Integer = Err.Number
 
         End Try
 
@@ -1985,7 +1961,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             LogException(ex, "ClearMSACutScores")
 
-            Dim lngLastError As Integer = Err.Number
         End Try
 
     End Sub
@@ -2090,7 +2065,6 @@ Module mdlPlantControlSystemMSA
             ' Return Error
             LogException(ex, "ExecuteMSATestFile")
 
-            Dim lngLastError As Integer = Err.Number
 
         End Try
     End Sub
@@ -2185,7 +2159,6 @@ Module mdlPlantControlSystemMSA
             ' Return Error
             LogException(ex, "ConvertNullToEmptyString")
 
-            Dim lngLastError As Integer = Err.Number
         End Try
 
 
@@ -2263,7 +2236,6 @@ Module mdlPlantControlSystemMSA
         Catch ex As Exception
             ' Return Error
             LogException(ex, "UpdateKillMSAGrade")
-            Dim lngLastError As Integer = Err.Number
 
         End Try
     End Sub

@@ -33,7 +33,6 @@ Module mdlPlantControlSystemWebForms
             SqlHelper.ExecuteScalar(strConnection, CommandType.Text, strSQL)
         Catch ex As Exception
             LogException(ex, "DeleteAllRecords")
-            Dim lngErrNumber As Integer = Err.Number
         End Try
     End Function
 
@@ -73,7 +72,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetProductEANCode")
-            Dim lngErrNumber As Integer = Err.Number
         End Try
     End Function
 
@@ -96,7 +94,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetKillColdWeight")
-            Dim lngErrNumber As Integer = Err.Number
         Finally
             dsKill.Dispose()
         End Try
@@ -114,7 +111,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "CheckKillNumberValid")
-            Dim lngErrNumber As Integer = Err.Number
         Finally
             dsKill.Dispose()
         End Try
@@ -135,7 +131,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetNextDeliveryItemID")
-            Dim lngErrNumber As Integer = Err.Number
         Finally
             dsDeliveryItem.Dispose()
         End Try
@@ -167,7 +162,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "CheckCarcassServiceKill")
-            Dim lngErrNumber As Integer = Err.Number
         End Try
     End Function
 
@@ -306,7 +300,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessGoodsDespatchedDateRange")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessGoodsDespatchedDateRange")
         Finally
             dsGoodsDespatched.Dispose()
@@ -358,7 +351,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessGoodsDespatchedID")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessGoodsDespatchedID")
         Finally
             dsUpdate.Dispose()
@@ -385,7 +377,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessGoodsReceivedDateRange")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessGoodsReceivedDateRange")
         Finally
             dsGoodsReceived.Dispose()
@@ -420,7 +411,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessGoodsReceivedID")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessGoodsReceivedID")
         Finally
             dsUpdate.Dispose()
@@ -449,7 +439,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessSubOperationDateRange")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessSubOperationDateRange")
         Finally
             dsSubOperation.Dispose()
@@ -486,7 +475,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "ProcessSubOperationID")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "ProcessSubOperationID")
         Finally
             dsUpdate.Dispose()
@@ -505,7 +493,6 @@ Module mdlPlantControlSystemWebForms
             SqlHelper.ExecuteNonQuery(strConnection, CommandType.Text, strSQL)
         Catch ex As Exception
             LogException(ex, "UpdateProductLevelCount")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "UpdateProductLevelCount")
         End Try
     End Function
@@ -522,7 +509,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetTransactionProductCode")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetTransactionProductCode")
         Finally
             dsTransaction.Dispose()
@@ -541,7 +527,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetSubOperationsProductCode")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetSubOperationsProductCode")
         Finally
             dsSubOperation.Dispose()
@@ -560,7 +545,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetProductCodeByEAN")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetProductCodeByEAN")
         Finally
             dsProduct.Dispose()
@@ -580,7 +564,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetProductIDByEANCodeFromSMS")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetProductIDByEANCodeFromSMS")
         Finally
             dsProduct.Dispose()
@@ -599,7 +582,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetProductTypeByEANCodeFromSMS")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetProductTypeByEANCodeFromSMS")
         Finally
             dsProduct.Dispose()
@@ -620,7 +602,6 @@ Module mdlPlantControlSystemWebForms
             End If
         Catch ex As Exception
             LogException(ex, "GetProductWBByEANCodeFromSMS")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "GetProductWBByEANCodeFromSMS")
         Finally
             dsProduct.Dispose()
@@ -638,7 +619,6 @@ Module mdlPlantControlSystemWebForms
 
         Catch ex As Exception
             LogException(ex, "UpdatePCSLog")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "UpdatePCSLog")
         End Try
     End Function
@@ -651,7 +631,6 @@ Module mdlPlantControlSystemWebForms
             SqlHelper.ExecuteNonQuery(strConnection, CommandType.Text, strSQL)
         Catch ex As Exception
             LogException(ex, "RemoveCartonFromBatch")
-            Dim lngErrNumber As Integer = Err.Number
             LogException(ex, "RemoveCartonFromBatch")
         End Try
     End Sub
