@@ -334,7 +334,7 @@ Module mdlPlantControlSystemMSA
             Dim objShell As Object = CreateObject("WScript.Shell")
 
             ' Set the value for command
-            Dim command As String = "C:\Inetpub\wwwroot\PlantControlSystemWebForms\MSA\MSAGraderV2.exe InputFile.csv"
+            Dim command As String = strConstMSAGradingPath & "\MSAGraderV2.exe " & strMSAGradingInputFile
 
             ' Run the command
             objShell.Run(command, vbMinimizedNoFocus, True)
