@@ -456,7 +456,7 @@ Partial Public Class PCSWebServices
 
             fWeight = 0.0
 
-            i = InStr(strPacket, strConstScalEndString)
+            i = InStr(strPacket, strConstScaleEndString)
 
             If i > 0 Then
                 ' Takes the 10 characters in front of the "kg " CRLF marker plus "kg". If the

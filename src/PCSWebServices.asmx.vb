@@ -118,7 +118,7 @@ Partial Public Class PCSWebServices
             Dim dtmBoningDate As Date
 
             'Get the date that this killnumber was killed
-            dtmBoningDate = GetKillFate(lngKillnumber)
+            dtmBoningDate = GetKillDate(lngKillnumber)
 
             'Return the count of carcasses processed on that day
             dsGradedCount = ReturnSQLDatabaseTableDataset("SELECT COUNT(fldKillNumber) AS GradeCount FROM dbo.[KILL] WHERE (fldKillDate BETWEEN CONVERT(DATETIME, '" & Format(dtmBoningDate, "yyyy-MM-dd") & " 00:00:00', 102) AND CONVERT(DATETIME, '" & Format(dtmBoningDate, "yyyy-MM-dd") & " 23:59:59', 102)) AND (fldMSABoningGroup <> '0')")

@@ -294,19 +294,19 @@ Module mdlPlantControlSystemMSA
     ''' <summary>
     ''' Keeps the default set below when the kill or its date is missing.
     ''' </summary>
-    Public Function GetKillFate(lngKillNumber As Long) As Date
+    Public Function GetKillDate(lngKillNumber As Long) As Date
 
         Dim datMSACarcassData As DataSet
 
 
         Try
 
-            GetKillFate = #1/1/2000#
+            GetKillDate = #1/1/2000#
 
             datMSACarcassData = ReturnSQLDatabaseTableDataset("SELECT fldKillDate FROM dbo.[KILL] WHERE (dbo.[KILL].fldKillNumber = " & lngKillNumber & ")")
 
             If datMSACarcassData.Tables(0).Rows.Count > 0 Then
-                If Not IsDBNull(datMSACarcassData.Tables(0).Rows(0).Item(0)) Then GetKillFate = datMSACarcassData.Tables(0).Rows(0).Item(0)
+                If Not IsDBNull(datMSACarcassData.Tables(0).Rows(0).Item(0)) Then GetKillDate = datMSACarcassData.Tables(0).Rows(0).Item(0)
             End If
 
             Exit Function
@@ -314,7 +314,7 @@ Module mdlPlantControlSystemMSA
 
         Catch ex As Exception
             ' Return Error
-            LogException(ex, "GetKillFate")
+            LogException(ex, "GetKillDate")
         Finally
             datMSACarcassData.Dispose()
         End Try

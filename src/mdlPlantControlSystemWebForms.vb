@@ -15,9 +15,9 @@ Module mdlPlantControlSystemWebForms
 
 
     'CONSTANTS
-    Public Const strConstGetWeightComand As String = Chr(5)
-    Public Const strConstScalEndString As String = "kg " & Chr(13) & Chr(10)
-    Public Const strConstToledoScalEndString As String = Chr(2)
+    Public Const strConstGetWeightCommand As String = Chr(5)
+    Public Const strConstScaleEndString As String = "kg " & Chr(13) & Chr(10)
+    Public Const strConstToledoScaleEndString As String = Chr(2)
 
     'DEFAULT MESSAGES
     Public Const strNotTaredMessage As String = "NOT TARED!"
